@@ -1,0 +1,500 @@
+Imports AP201.bmADODB
+Imports AP201.bmBase
+
+Partial Module bmBK3
+
+    Public Function SetTblGroup(psTblName As String, psAreaNo As String) As String
+        On Error GoTo L3
+        Select Case LeftFS(psTblName, 2)
+            Case _T("外賣", "")
+                Return _T("外帶", "")
+
+            Case _T("外帶", "")
+                Return _T("外帶", "")
+
+            Case _T("外送", "")
+                Return _T("外送", "")
+
+            Case _T("補帳", "")
+                Return _T("補帳", "")
+
+            Case _T("收訂", "")
+                Return _T("收支", "")
+
+            Case _T("收支", "")
+                Return _T("收支", "")
+
+            Case _T("支出", "")
+                Return _T("收支", "")
+
+            Case Else
+                If Val(psAreaNo) = 90 Then
+                    Return _T("外帶", "")
+
+                ElseIf Val(psAreaNo) >= 91 Then
+                    Return _T("外送", "")
+
+                Else
+                    Return _T("內用", "")
+                End If
+
+        End Select
+
+
+L2:
+        On Error Resume Next
+        Exit Function
+
+L3:
+        ErrorProc("SetTblGroup")
+        GoTo L2
+        Resume Next
+    End Function
+
+    Public Function LoadPOFile(pvDir As String, pvFileName As String, ByRef pvStoreID As String, ByRef pvOrderNo As String _
+                               , Optional pbOverWrite As Boolean = False) As Boolean
+        On Error GoTo L2
+
+        Dim vbOK As Boolean
+        Dim vbExists As Boolean = False
+
+        Dim vrDocFiles As FitsRS
+        Dim vsMsg As String
+
+        Dim vsFullFileName As String = ""
+        Dim vsDDfileName As String = ""
+
+
+
+        If pvDir = "" Then
+            Return vbExists
+        End If
+
+        If DirExists(pvDir) = False Then
+            Return vbExists
+        End If
+
+        If pvFileName = "" Then
+            Return vbExists
+        End If
+
+        vsFullFileName = AddBackslash(pvDir, "\") & pvFileName
+
+        If FileExists(vsFullFileName) = False Then
+            Return vbExists
+        End If
+
+        vsDDfileName = GetFileNameNoExt(pvFileName)
+
+        Dim vDocType As Object = Mid(vsDDfileName, 1, 2)
+
+        vsDDfileName = Mid(vsDDfileName, 3)
+
+        Dim vsStoreID As Object
+        Dim vsOrderNo As Object
+
+        Dim pvPos As Object = InStr(1, vsDDfileName, "_", vbTextCompare)
+        If pvPos > 1 Then
+            vsStoreID = Mid(vsDDfileName, pvPos + 1)
+            vsOrderNo = Mid(vsDDfileName, 1, pvPos - 1)
+        Else
+            vsOrderNo = vsDDfileName
+            vsStoreID = ""
+        End If
+
+        pvOrderNo = vsOrderNo
+        pvStoreID = vsStoreID
+
+
+        If UCase(Mid(pvFileName, 1, 2)) <> "PO" Then
+            Return vbExists
+        End If
+
+        vSQL = "Select * from PO_H "
+        vSQL &= " Where OrderNO = " & QuotStr(vsOrderNo, False)
+        vrDocFiles = FitsDB.goFC.Execute(vSQL, 0)
+
+        If vrDocFiles.[EOF] = False Then
+
+            If pbOverWrite = True Then
+
+                vSQL = "Delete from PO_I "
+                vSQL &= " Where OrderNO = " & QuotStr(vsOrderNo, False)
+                FitsDB.goFC.Execute(vSQL, 0)
+
+                vSQL = "Delete from PO_H "
+                vSQL &= " Where OrderNO = " & QuotStr(vsOrderNo, False)
+                FitsDB.goFC.Execute(vSQL, 0)
+
+            End If
+        End If
+
+
+        Dim vrTextStream As System.IO.StreamReader
+        Dim vsFields As String
+        Dim vsValues As String
+        Dim vsRec As String
+        Dim vlRec As Integer
+        Dim vbData As Boolean
+        Dim vsTableName As Object
+        Dim vsAction As Object
+        Dim vtAry As Object
+
+
+        Dim iLine As Object
+
+        vrTextStream = New System.IO.StreamReader(vsFullFileName, System.Text.Encoding.Default)
+
+        vsFields = ""
+        vsValues = ""
+        vsRec = ""
+        vlRec = 0
+        vbData = False
+        vsTableName = ""
+        vsAction = ""
+        iLine = 0
+
+
+        While Not vrTextStream.EndOfStream
+            vsRec = vrTextStream.ReadLine()
+            iLine = iLine + 1
+
+            ' "TABLECSV,PACK_OPT_DETL"
+            If LeftFS(vsRec, 8) = "TABLECSV" Then
+                vsTableName = Mid(vsRec, 10)
+
+                ' 是否刪除資料表
+                Select Case UCase(vsTableName)
+                    Case "DELETE"
+                        vbExists = True
+                        GoTo L1
+
+                    Case Else
+
+
+                        ' 確定 vsTableName 存在
+                        vbOK = FitsDB.goFC.TableExists(vsTableName)
+
+                        If vbOK = False Then
+                            vsMsg = "Table" & _T("不存在", "") & ",TableName = " & vsTableName
+                            GoTo L1
+                        End If
+
+                        vlRec = 0
+
+                        ' 取得欄位
+                        ' NO,ACXXXX,AINNOW1,ITEMID,NOW_QUAN,MPONO,ISPEC
+                        vsRec = vrTextStream.ReadLine()
+                        iLine = iLine + 1
+
+                        If Len(vsRec) < 1 Then
+                            vsMsg = _T("欄位定義行的格式錯誤", "") & ",TableName = " & vsTableName
+                            GoTo L1
+                        End If
+
+                        Dim idxRNO As Object
+
+                        idxRNO = -1
+                        vtAry = Split(vsRec, ",")
+                        For iX As Object = 0 To UBound(vtAry, 1)
+                            ' 欄位中只要有 RNO 這個欄就是筆數欄
+                            Select Case UCase(vtAry(iX))
+                                Case "RNO"
+                                    idxRNO = iX
+
+                                Case Else
+                                    If iX = 0 Then
+                                        vsFields = vtAry(0)
+                                    Else
+                                        vsFields = vsFields & "," & vtAry(iX)
+                                    End If
+
+                            End Select
+
+                        Next
+
+                        vsRec = vrTextStream.ReadLine()
+                        iLine = iLine + 1
+                End Select
+            End If
+
+            If vsTableName = "" Then
+                Continue While
+            End If
+
+            vtAry = Split(vsRec, ",")
+
+
+            For iX As Object = 0 To UBound(vtAry, 1)
+                If Len(vtAry(iX)) < 1 Then
+                    vtAry(iX) = "NULL"
+                End If
+
+
+                ' 將 ## 換成 '
+                If LeftFS(vtAry(iX), 1) = "#" Then
+                    vtAry(iX) = Replace(vtAry(iX), "#", "'")
+                End If
+
+
+                ' 日期格式調整
+                Select Case Len(vtAry(iX))
+                    ' ""04/10/2012""
+                    Case Is = 12
+                        If IsDate(UnQuot(vtAry(iX))) = True Then
+
+
+                        End If
+
+                        ' yyyy 年
+                    Case Is = 21
+                        If IsDate(UnQuot(vtAry(iX))) = True Then
+
+
+                            If InStr(vtAry(iX), " 00:00:00") > 1 Then
+                                vtAry(iX) = Replace(vtAry(iX), " 00:00:00", "")
+                            End If
+
+                        End If
+
+                End Select
+
+
+                If iX = 0 Then
+                    vsValues = vtAry(iX)
+                Else
+                    vsValues = vsValues & "," & vtAry(iX)
+                End If
+
+            Next
+
+            vlRec = vlRec + 1
+
+            vSQL = "INSERT INTO " & vsTableName
+            vSQL &= " ( " & vsFields & " ) "
+            vSQL &= " Values ( " & vsValues & " ) "
+            FitsDB.goFC.Execute(vSQL, 0)
+
+            DoEvents()
+
+        End While
+
+
+        vbData = True
+        vbExists = True
+
+L1:
+        On Error Resume Next
+        vrTextStream.Close()
+
+        Return vbExists
+
+L2:
+        ErrorProc("LoadPOFile:" & vSQL)
+        GoTo L1
+        Resume Next
+    End Function
+
+    Public Function LoadBK3DDfile(psFileName As String, ByRef piRecCount As Integer)
+        On Error GoTo L1
+        LoadBK3DDfile = False
+
+        Dim vsMsg As String
+        Dim vrDocFiles As System.IO.StreamReader
+        Dim vRec As Object
+        Dim vlRec As Integer
+        Dim vlCount As Integer
+        Dim vsDDfileName As Object = GetFileName(psFileName)
+
+        Dim vsFields As String
+        Dim vsTableName As String
+        Dim vtAry As Object
+        Dim vlCnt As Integer
+
+        Dim vsDDfileDate As Object = Mid(vsDDfileName, 3, 8)
+
+        vsDDfileDate = DateAddSep(vsDDfileDate)
+
+        Dim vsSpCol As Object = Mid(vsDDfileName, 12)
+
+        Dim vPos As Object = InStr(1, vsSpCol, ".txt", vbTextCompare)
+        If vPos > 1 Then
+            vsSpCol = Mid(vsSpCol, 1, vPos - 1)
+        End If
+
+
+        vrDocFiles = New System.IO.StreamReader(psFileName, System.Text.Encoding.Default)
+
+        vsTableName = ""
+        vsFields = ""
+        vlRec = 0
+
+        Dim idxDATADATE As Integer
+        Dim idxINPTDATE As Integer
+        ' 處理欄位出現在第幾筆.
+
+        Dim vsFldRec As String = ""
+
+        While Not vrDocFiles.EndOfStream
+            vRec = vrDocFiles.ReadLine()
+            vlRec = vlRec + 1
+
+            'DLDETAIL.CSV
+            If LeftFS(vRec, 8) = "TABLECSV" Then
+                vsTableName = Mid(vRec, 10)
+
+                vlCount = 0
+
+                idxDATADATE = -1
+                idxINPTDATE = -1
+
+                ' 相容舊版報表格式第一個欄位會多個日期欄, 故檢查欄位名稱 ...
+                vlCnt = 0
+
+                Select Case vsTableName
+                    Case "M_SLIP", "MATORDER"
+                        vlCnt = 1
+
+                End Select
+
+                vRec = vrDocFiles.ReadLine()
+                vlRec = vlRec + 1
+                If Len(vRec) < 1 Then
+                    Exit While
+                End If
+
+
+                vtAry = Split(vRec, ",")
+                For iX As Integer = vlCnt To UBound(vtAry, 1)
+                    ' 紀錄欄位出現在第幾筆.
+                    If iX = vlCnt Then
+                        vsFldRec = vtAry(vlCnt)
+                    Else
+                        vsFldRec = vsFldRec & "," & vtAry(iX)
+                    End If
+
+                    Select Case UCase(vtAry(iX))
+                        Case "FILEDATE"
+                            idxDATADATE = iX
+
+                        Case "UPDDATE"
+                            idxINPTDATE = iX
+
+                    End Select
+
+                Next
+
+                vRec = vrDocFiles.ReadLine()
+                vlRec = vlRec + 1
+            End If
+
+
+            vtAry = Split(vRec, ",")
+            For iX As Integer = vlCnt To UBound(vtAry, 1)
+                If Len(vtAry(iX)) < 1 Then
+                    vtAry(iX) = "NULL"
+                End If
+
+
+                ' 將 ## 換成 '
+                If LeftFS(vtAry(iX), 1) = "#" Then
+                    vtAry(iX) = Replace(vtAry(iX), "#", "'")
+                End If
+
+
+                ' 日期格式調整
+                Select Case Len(vtAry(iX))
+                    ' ""04/10/2012""
+                    Case Is = 12
+                        If IsDate(UnQuot(vtAry(iX))) = True Then
+
+
+                        End If
+
+                        ' yyyy 年
+                    Case Is = 21
+                        If IsDate(UnQuot(vtAry(iX))) = True Then
+
+
+                            Select Case iX
+                                Case idxDATADATE, idxINPTDATE
+
+
+                                Case Else
+                                    vtAry(iX) = Replace(vtAry(iX), " 00:00:00", "")
+                                    vtAry(iX) = Replace(vtAry(iX), " 12:00:00", "")
+
+                            End Select
+                        End If
+
+                End Select
+
+
+                If iX = vlCnt Then
+                    vsFields = vtAry(iX)
+                Else
+                    vsFields = vsFields & "," & vtAry(iX)
+                End If
+
+            Next
+
+
+            vlCount = vlCount + 1
+
+            vSQL = "INSERT INTO " & vsTableName
+            vSQL &= " ( " & vsFldRec & " ) "
+            vSQL &= " Values ( " & vsFields & " ) "
+
+            FitsDB.goFC.Execute(vSQL, 0)
+
+        End While
+
+
+        piRecCount = vlCount
+        LoadBK3DDfile = True
+
+L0:
+        On Error Resume Next
+        vrDocFiles.Close()
+
+        Exit Function
+
+
+L1:
+        vsMsg = "LoadDDfile_" & vsDDfileName & "_ERR> Line: " & vlRec & ", Rec: " & vlCount
+        ErrorProc(vsMsg)
+        GoTo L0
+        Resume Next
+
+    End Function
+
+    Public Function getShiftName(pvShiftID As String, ByRef pvShiftName As String) As Boolean
+
+        On Error GoTo L1
+        Dim vRes As Boolean = False
+
+        vSQL = "Select * "
+        vSQL &= " from SHIFT "
+        vSQL &= " WHERE ShiftID = " & QuotStr(pvShiftID, False)
+
+        Dim vrDocFiles As FitsRS
+        vrDocFiles = FitsDB.goFC.Execute(vSQL, 0)
+        If vrDocFiles.[EOF] = True Then
+            GoTo L0
+        End If
+
+        pvShiftName = vrDocFiles("ShiftName") & ""
+        vRes = True
+
+L0:
+        vrDocFiles.Close()
+        Return vRes
+
+L1:
+        ErrorProc("getShiftName")
+        GoTo L0
+
+        Resume Next
+    End Function
+
+End Module
