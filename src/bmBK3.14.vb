@@ -118,7 +118,7 @@ Partial Module bmBK3
 
 
         'UCardLog2
-        If DBTableExists(gCnt, "UCardLog2") Then
+        If DBTableExists(goFC, "UCardLog2") Then
             lvTable = "UCardLog2"
             vSQL = "DELETE FROM " & lvTable
             vSQL = vSQL & " WHERE OPDate = " & goFC.QuotDate(lvDate)
