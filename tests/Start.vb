@@ -21,11 +21,12 @@ Public Module Start
     Public WorkDir As String
 
     ''' <summary>
-    ''' Starts the program for the user and group on a new database whose OPDate is psOPDate;
-    ''' pbMain False stops after the hand-over (for tests of the start itself).
+    ''' Starts the program for the user and group on a new database whose OPDate is psOPDate, after
+    ''' running psSQL there (statements split on ";"); pbMain False stops after the hand-over.
     ''' </summary>
     Public Sub Run(Optional ByVal psOPDate As String = "2026/12/15", Optional ByVal psUser As String = "ADMIN",
-                   Optional ByVal psGrpID As String = "ADMIN", Optional ByVal pbMain As Boolean = True)
+                   Optional ByVal psGrpID As String = "ADMIN", Optional ByVal pbMain As Boolean = True,
+                   Optional ByVal psSQL As String = "")
         If Not mbReady Then
             ' The program is started as EXE/AP201.exe, so App.Path is EXE and ..\DAT its settings.
             mono_runtime_set_main_args(1, New String() {Path.Combine(ExeDir, "AP201.exe")})
@@ -41,6 +42,11 @@ Public Module Start
             loCmd.CommandText = "UPDATE xxPARAM SET ParamValue = ? WHERE ParamID = 'OPDate'"
             loCmd.Parameters.Add(New System.Data.Odbc.OdbcParameter("", psOPDate))
             loCmd.ExecuteNonQuery()
+            For Each lsSQL As String In Split(psSQL, ";").Where(Function(s) Trim(s) <> "")
+                loCmd = loCnt.CreateCommand()
+                loCmd.CommandText = lsSQL
+                loCmd.ExecuteNonQuery()
+            Next
         End Using
         If pbMain Then modMain.Main()
     End Sub
