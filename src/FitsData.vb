@@ -31,7 +31,7 @@ Public Class FitsData
     Default Public Property Item(ByVal psName As String) As String
         Get
             Dim lsValue As String = ""
-            moFields.TryGetValue(psName, lsValue)
+            If Not moFields.TryGetValue(psName, lsValue) Then lsValue = ""
             Return lsValue
         End Get
         Set(ByVal Value As String)
