@@ -273,7 +273,12 @@ ErrorHandler:
         End If
         If Not Path.IsPathRooted(lsProg.Replace("\", "/")) Then lsProg = App.Path & "\" & lsProg
         If Not FileExists(lsProg) And FileExists(lsProg & ".exe") Then lsProg = lsProg & ".exe"
-        loInfo.FileName = lsProg.Replace("\", Path.DirectorySeparatorChar)
+        lsProg = lsProg.Replace("\", Path.DirectorySeparatorChar)
+        ' Names match in any case, as on Windows.
+        For Each lsFile As String In Directory.GetFiles(Path.GetDirectoryName(lsProg))
+            If String.Compare(lsFile, lsProg, True) = 0 Then lsProg = lsFile
+        Next
+        loInfo.FileName = lsProg
         loInfo.Arguments = psArgs
         loInfo.UseShellExecute = False
         loInfo.WorkingDirectory = App.Path

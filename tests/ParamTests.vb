@@ -29,7 +29,7 @@ Public Class ParamTests
         Dim lsProg As String = Path.Combine(Start.WorkDir, "bkpos01.exe")
         File.WriteAllText(lsProg, "#!/bin/sh" & vbLf & "pwd > """ & lsDone & """" & vbLf)
         Process.Start("chmod", "+x """ & lsProg & """").WaitForExit()
-        bmBK3.StartBKProg("bkpos01.exe", Start.WorkDir)
+        bmBK3.StartBKProg("BKPOS01.EXE", Start.WorkDir)
         For liWait As Integer = 1 To 100
             If File.Exists(lsDone) AndAlso File.ReadAllText(lsDone) <> "" Then Exit For
             Threading.Thread.Sleep(100)
