@@ -410,8 +410,9 @@ ErrorHandler:
         Return True
     End Function
 
+    ''' <summary>Closes a port that PortOpen or EscP_Open opened; any other handle (as 0, never opened) is left alone.</summary>
     Public Function PortClose(ByVal phPort As IntPtr) As Boolean
-        moPortTimeOut.Remove(phPort)
+        If Not moPortTimeOut.Remove(phPort) Then Return False
         Return sys_close(phPort.ToInt32) = 0
     End Function
 
