@@ -208,7 +208,7 @@ ErrorHand:
         vSQL = "Delete FROM MATORDER "
         vSQL = vSQL & " WHERE OrderDate < " & FitsDB.goFC.QuotDate(sEndDate)
         FitsDB.goFC.Execute(vSQL, bmADODB.vRecAffected)
-        sMsg = _T("MATIO檔清除資料筆數:", "") & bmADODB.vRecAffected
+        sMsg = _T("MATORDER檔清除資料筆數:", "") & bmADODB.vRecAffected
         WriteLog(sMsg)
 
 

@@ -142,6 +142,7 @@ L3:
 
 
         Dim iLine As Object
+        Dim idxRNO As Object = -1
 
         vrTextStream = New System.IO.StreamReader(vsFullFileName, System.Text.Encoding.Default)
 
@@ -192,8 +193,6 @@ L3:
                             GoTo L1
                         End If
 
-                        Dim idxRNO As Object
-
                         idxRNO = -1
                         vtAry = Split(vsRec, ",")
                         For iX As Object = 0 To UBound(vtAry, 1)
@@ -203,8 +202,8 @@ L3:
                                     idxRNO = iX
 
                                 Case Else
-                                    If iX = 0 Then
-                                        vsFields = vtAry(0)
+                                    If iX = 0 Or (iX = 1 And idxRNO = 0) Then
+                                        vsFields = vtAry(iX)
                                     Else
                                         vsFields = vsFields & "," & vtAry(iX)
                                     End If
@@ -226,6 +225,7 @@ L3:
 
 
             For iX As Object = 0 To UBound(vtAry, 1)
+                If iX = idxRNO Then Continue For
                 If Len(vtAry(iX)) < 1 Then
                     vtAry(iX) = "NULL"
                 End If
@@ -260,7 +260,7 @@ L3:
                 End Select
 
 
-                If iX = 0 Then
+                If iX = 0 Or (iX = 1 And idxRNO = 0) Then
                     vsValues = vtAry(iX)
                 Else
                     vsValues = vsValues & "," & vtAry(iX)
