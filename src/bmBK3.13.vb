@@ -79,7 +79,7 @@ Partial Module bmBK3
             vService = vService + bmBase.ValFS(vRs("Service") & "")
             vRs.MoveNext()
         Loop
-        pvCheckAmt = vCheckAmt : pvDeductAmt = vDeductAmt : pvTaxAmt = vTaxAmt
+        pvCheckAmt = vCheckAmt : pvDeductAmt = vDeductAmt : pvTaxAmt = vTaxAmt : pvCustTotal = vCustCount
 
 
         ' 計算總支出跟支出
