@@ -75,7 +75,7 @@ End Module
 
 ''' <summary>
 ''' Answers the program's message forms while it lives: each frmMsg/frmSure that shows is read and
-''' closed with OK (pbOK) or the exit button, as a person would.
+''' closed as its OK button (pbOK) or its exit button closes it.
 ''' </summary>
 Public Class Answer
     Implements IDisposable
@@ -83,6 +83,8 @@ Public Class Answer
     Public ReadOnly Texts As New List(Of String)
     Private ReadOnly mbOK As Boolean
     Private WithEvents moTimer As New System.Windows.Forms.Timer With {.Interval = 100}
+    Private ReadOnly mcHooked As New HashSet(Of Form)
+    Private ReadOnly mcAnswered As New HashSet(Of Form)
 
     Public Sub New(Optional ByVal pbOK As Boolean = True)
         mbOK = pbOK
@@ -90,18 +92,27 @@ Public Class Answer
     End Sub
 
     Private Sub moTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles moTimer.Tick
+        If moTimer Is Nothing Then Exit Sub
         For Each loForm As Form In Application.OpenForms.Cast(Of Form).ToList()
             If Not loForm.Visible Or Not loForm.Modal Then Continue For
+            Dim loOK As Button, loText As TextBox
             If TypeOf loForm Is frmMsg Then
-                Dim loMsg As frmMsg = loForm
-                Texts.Add(loMsg.txtMsg.Text)
-                If mbOK And loMsg.cmdOK.Visible Then loMsg.cmdOK.PerformClick() Else loMsg.cmdExit.PerformClick()
+                loOK = CType(loForm, frmMsg).cmdOK : loText = CType(loForm, frmMsg).txtMsg
             ElseIf TypeOf loForm Is frmSure Then
-                Dim loSure As frmSure = loForm
-                Texts.Add(loSure.txtMsg.Text)
-                If mbOK And loSure.cmdOK.Visible Then loSure.cmdOK.PerformClick() Else loSure.cmdExit.PerformClick()
+                loOK = CType(loForm, frmSure).cmdOK : loText = CType(loForm, frmSure).txtMsg
+            Else
+                Continue For
             End If
+            If mcHooked.Add(loForm) Then AddHandler loForm.VisibleChanged, AddressOf Shown
+            If mcAnswered.Add(loForm) Then Texts.Add(loText.Text)
+            loForm.DialogResult = DialogResult.None
+            loForm.DialogResult = If(mbOK And loOK.Visible, DialogResult.OK, DialogResult.Cancel)
         Next
+    End Sub
+
+    ''' <summary>A form shown again is a new question.</summary>
+    Private Sub Shown(ByVal sender As Object, ByVal e As EventArgs)
+        mcAnswered.Remove(sender)
     End Sub
 
     Public ReadOnly Property All As String
@@ -113,5 +124,9 @@ Public Class Answer
     Public Sub Dispose() Implements IDisposable.Dispose
         moTimer.Stop()
         moTimer.Dispose()
+        moTimer = Nothing
+        For Each loForm As Form In mcHooked
+            RemoveHandler loForm.VisibleChanged, AddressOf Shown
+        Next
     End Sub
 End Class
