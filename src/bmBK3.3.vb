@@ -406,7 +406,7 @@ Err_Renamed:
 		End If
 		'Check nobe file is exists
 		pvPath = AddBackslash(pvPath, "\")
-		pvInputName = pvPath & "invNOBE.txt"
+		pvInputName = pvPath & "InvNoBE.txt"
 		pvNOBEYearTerm = ""
 		If FileExists(pvInputName) = False Then
 			pvErrMsg = _T("在備份路徑找不到本批發票設定資料,請重新取號", "") & pvInputName
@@ -448,7 +448,7 @@ Err_Renamed:
 				End If
 
 				'Check Next Term Exists
-				pvInNextName = pvPath & "\invNextTerm.txt"
+				pvInNextName = pvPath & "\InvNextTerm.txt"
 				pvOutDataName = pvPath & "\" & "InvNoBENext.txt"
 				System.IO.File.Delete(pvOutDataName) '刪掉舊的BE檔,避免讀到舊資料
 				DoEvents()

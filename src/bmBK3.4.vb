@@ -144,7 +144,7 @@ ErrHand:
         Dim vNextInvNo As String
         Dim vDupInvDate As String
         Dim vNextTerm As String
-        vFileName = "invdata.txt"
+        vFileName = "InvData.txt"
         vNextTerm = pvPath & "\" & vFileName
         If Not FileExists(vNextTerm) Then
             vMsg = _T("在備份路徑找不到發票基本設定檔", "") & vNextTerm
@@ -181,9 +181,7 @@ ErrHand:
         End If
         'Check The InvNoBE.txt
         pvPath = AddBackslash(pvPath, "\")
-        ' File lookups on Windows ignore case, so this reads the InvNoBE.txt written by
-        ' SetInvNoBE.
-        vFileName = "invNOBE.txt"
+        vFileName = "InvNoBE.txt"
         vNextTerm = pvPath & vFileName
         If Not FileExists(vNextTerm) Then
             vMsg = _T("在備份路徑找不到本批發票設定資料,請重新取號", "") & vNextTerm
@@ -244,7 +242,7 @@ ErrHand:
             Exit Function
         End If
 
-        vFileName = "invLast.txt"
+        vFileName = "InvLast.txt"
         vNextTerm = pvPath & vFileName
         If Not FileExists(vNextTerm) Then
             vMsg = _T("在備份路徑找不到下一張發票號碼,請重新取號", "") & vNextTerm
