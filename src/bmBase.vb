@@ -207,12 +207,16 @@ ErrorHandler:
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The "\" of the path as this system's separator: Mono's MONO_IOMAP maps it for file streams
+    ''' and copies, but Exists and CreateDirectory map it only in a rooted path.
+    ''' </summary>
     Public Function DirExists(ByVal psDir As String) As Boolean
-        Return psDir <> "" AndAlso Directory.Exists(psDir)
+        Return psDir <> "" AndAlso Directory.Exists(psDir.Replace("\", Path.DirectorySeparatorChar))
     End Function
 
     Public Function FileExists(ByVal psFile As String) As Boolean
-        Return psFile <> "" AndAlso File.Exists(psFile)
+        Return psFile <> "" AndAlso File.Exists(psFile.Replace("\", Path.DirectorySeparatorChar))
     End Function
 
     Public Function AddBackslash(ByVal psPath As String, Optional ByVal psSep As String = "\") As String
@@ -222,7 +226,7 @@ ErrorHandler:
 
     Public Function MakeDirPath(ByVal psDir As String) As Boolean
         On Error Resume Next
-        Directory.CreateDirectory(psDir)
+        Directory.CreateDirectory(psDir.Replace("\", Path.DirectorySeparatorChar))
         Return DirExists(psDir)
     End Function
 
