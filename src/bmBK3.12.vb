@@ -84,7 +84,7 @@ ErrorHandler:
         pvCashOut = 0
         pvPrePayAmt = 0
         pvNIamt = 0
-        pvDeductAmt = 0
+        pvTaxAmt = 0
         pvSalesAmt = 0
         pvCustTotal = 0
         pvCustAvgAmt = 0
