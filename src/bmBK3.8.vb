@@ -385,7 +385,11 @@ ErrHandler:
         '--VCardLog表 Vip 消費/儲值/贈值/折現 記錄
         '--    消費 = 扣回點數
         '--    贈值 = 扣回贈值 , 點數
-        vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' + CAST(TxnAmt as Varchar) + '|' + CAST(TxnPoint as varchar) + '|' + Remark "
+        If goFC.Dscp = DBType.SQLite Then
+            vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' || TxnAmt || '|' || TxnPoint || '|' || Remark "
+        Else
+            vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' + CAST(TxnAmt as Varchar) + '|' + CAST(TxnPoint as varchar) + '|' + Remark "
+        End If
         vSQL = vSQL & " WHERE RefCheckNo = " & QuotStr(CheckNo)
         goFC.Execute(vSQL)
         '--
