@@ -269,11 +269,11 @@ ErrorHand:
         If oFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
             lsEPath = oFolder.SelectedPath
             ' When a different folder is picked, the current target folder is kept under the name
-            ' InvE_yyyyMMddhhmm. A fresh target folder is built with ADD, VOID, UNVOID and ERR
+            ' InvE_yyyyMMddhhmm. A fresh target folder is built with ADD, Void, Unvoid and ERR
             ' subfolders, and the backup files are copied in.
             If lsEPath <> lsSPath Then
                 lbDelete = False
-                If Directory.Exists(lsSPath) = False Then
+                If DirExists(lsSPath) = False Then
                     If MakeDirPath(lsSPath) = False Then
                         lsTitle = _T("無法建立資料夾:", "") & lsSPath
                         frmMsg.ShowMsg(lsTitle, "", False)
@@ -293,13 +293,13 @@ ErrorHand:
                     Exit Function
                 End If
                 Dim lsVoidPath As String
-                lsVoidPath = lsSPath & "\VOID"
+                lsVoidPath = lsSPath & "\Void"
                 If MakeDirPath(lsVoidPath) = False Then
                     lsTitle = _T("無法建立資料夾:", "") & lsVoidPath
                     frmMsg.ShowMsg(lsTitle, "", False)
                     Exit Function
                 End If
-                lsVoidPath = lsSPath & "\UNVOID"
+                lsVoidPath = lsSPath & "\Unvoid"
                 If MakeDirPath(lsVoidPath) = False Then
                     lsTitle = _T("無法建立資料夾:", "") & lsVoidPath
                     frmMsg.ShowMsg(lsTitle, "", False)

@@ -132,7 +132,7 @@ Public Class InvoiceBatchTests
         End Using
         Assert.Equal(1, liShown)
         Dim lsInvE As String = Path.Combine(Start.WorkDir, "C:", "InvE")
-        Assert.Equal(4, {"ADD", "ERR", "UNVOID", "VOID"}.Count(Function(d) Directory.Exists(Path.Combine(lsInvE, d))))
+        Assert.Equal(4, {"ADD", "ERR", "Unvoid", "Void"}.Count(Function(d) Directory.Exists(Path.Combine(lsInvE, d))))
         For Each lsFile As String In {"InvData.txt", "InvLast.txt", "InvNoBE.txt", "InvNoBENext.txt"}
             Assert.Equal(Text(lsBak, lsFile), Text(lsInvE, lsFile))
         Next
@@ -140,6 +140,13 @@ Public Class InvoiceBatchTests
                      {"IP\InvE_Dir", "SYS\POSID", "IP\MinInvNo", "IP\NextInvNo", "IP\InvMonth", "IP\APIPassword", "IP\ApplyNumber", "IP\InvNoBE_Next", "IP\InvPrintPort", "SYS\InvE"}.Select(
                          Function(k) GetSetting("BK3", Split(k, "\")(0), Split(k, "\")(1))))
         Assert.Equal("WS03", GetSetting("AP7", "SYS", "POSID"))
+        ' Restored again over the folder the first restore left: that folder is kept aside as InvE_...
+        Using New Answer(True)
+            Assert.True(Restore(lsBak))
+        End Using
+        Dim lsKept As String = Directory.GetDirectories(Path.Combine(Start.WorkDir, "C:"), "InvE_*").Single()
+        Assert.Equal(Text(lsBak, "InvData.txt"), Text(lsKept, "InvData.txt"))
+        Assert.Equal(Text(lsBak, "InvData.txt"), Text(lsInvE, "InvData.txt"))
     End Sub
 
     <Fact>
