@@ -67,12 +67,14 @@ Partial Module bmBK3
         vSQL = vSQL & " FROM MENUITEM  ORDER BY TypeNo, ItemNo "
         rsT = goFC.Execute(vSQL, 0)
         If Err.Number <> 0 Then
+            On Error GoTo ErrProc
             vSQL = "SELECT TypeNo, ItemNo, ItemName, ItemCode, "
             vSQL = vSQL & " ItemType, Price1, Price2, Price3,"
             vSQL = vSQL & " KPtype , OpenCode, ImgFile, Remark"
             vSQL = vSQL & " FROM MENUITEM  ORDER BY TypeNo, ItemNo "
             rsT = goFC.Execute(vSQL, 0)
         End If
+        On Error GoTo ErrProc
         With rsT
             If Not .EOF Then
                 Call WriteText(vTblName, pvTxnFile, Nothing)

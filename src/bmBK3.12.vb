@@ -342,7 +342,7 @@ ErrorHandler:
         vSQL = vSQL & "    ON i.RefCheckNo = c.CheckNo "
         vSQL = vSQL & vCondition
         vSQL = vSQL & "   AND i.Price > 0 "
-        vSQL = vSQL & "   AND i.RefKPType = 'NI' "
+        vSQL = vSQL & "   AND (i.RefKPType = 'NI' or i.ItemType = 'NI' )"
         rs = goFC.Execute(vSQL)
         If Not rs.EOF Then
             vNIamt = ValFS(rs("SumAmt") & "")

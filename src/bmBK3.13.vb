@@ -124,14 +124,14 @@ Partial Module bmBK3
 
         '-- NI及使用額
         vNIAmt = 0
-        ' Non-income items are positive-price items with RefKPType 'NI'.
+        ' Non-income items are positive-price items with RefKPType or ItemType 'NI'.
         vSQL = "SELECT Sum(i.Amt) as SumAmt"
         vSQL = vSQL & "  FROM (ORDERI i inner JOIN OCHECK c ON i.RefCheckNo = c.CheckNo ) "
         vSQL = vSQL & "       Left Join TblInfo ti "
         vSQL = vSQL & "   ON i.TblName = ti.TblName "
         vSQL = vSQL & vSQLWhr
         vSQL = vSQL & "   AND i.Price > 0 "
-        vSQL = vSQL & "   AND i.RefKPType = 'NI' "
+        vSQL = vSQL & "   AND (i.RefKPType = 'NI' or i.ItemType = 'NI' )"
 
         vRs = FitsDB.goFC.Execute(vSQL, 0)
 

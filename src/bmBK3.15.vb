@@ -269,7 +269,7 @@ ErrorHand:
         If oFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
             lsEPath = oFolder.SelectedPath
             ' When a different folder is picked, the current target folder is kept under the name
-            ' InvE_yyyyMMddhhmm. A fresh target folder is built with ADD, Void, Unvoid and ERR
+            ' InvE_yyyyMMddHHmm. A fresh target folder is built with ADD, Void, Unvoid and ERR
             ' subfolders, and the backup files are copied in.
             If lsEPath <> lsSPath Then
                 lbDelete = False
@@ -280,7 +280,7 @@ ErrorHand:
                         Exit Function
                     End If
                 Else
-                    My.Computer.FileSystem.RenameDirectory(lsSPath, "InvE_" & Format(Date.Now, "yyyyMMddhhmm"))
+                    My.Computer.FileSystem.RenameDirectory(lsSPath, "InvE_" & Format(Date.Now, "yyyyMMddHHmm"))
                     If MakeDirPath(lsSPath) = False Then
                         lsTitle = _T("無法建立資料夾:", "") & lsSPath
                         frmMsg.ShowMsg(lsTitle, "", False)
@@ -467,8 +467,9 @@ ErrorHand:
             Else
                 lsNoBENext = ""
             End If
-            ' The prefetched next batch must carry the same serial prefix as the number in use.
-            If LeftFS(lsNoBENext, 2) <> LeftFS(lsNextInvNo, 2) Then
+            ' A prefetched next batch, when there is one, must carry the same serial prefix as the
+            ' number in use.
+            If lsNoBENext <> "" And LeftFS(lsNoBENext, 2) <> LeftFS(lsNextInvNo, 2) Then
                 lsTitle = "預抓的下一批號碼檔案字軌與使用中號碼不符, 無法作業"
                 frmMsg.ShowMsg(lsTitle, "", False)
                 Exit Function

@@ -20,6 +20,7 @@ Partial Module bmBK3
 		End If
 		If DirExists(vToTblDir) = False Then
 			LogMsg = _T("下載目錄不存在.." & vToTblDir, "")
+			pvErrMsg = LogMsg
 		Else
 			'----- 轉出 TABLE
 			'----- 5.1 轉出 BKTABLE.AREANO

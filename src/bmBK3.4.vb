@@ -67,7 +67,7 @@ ErrHand:
         Dim srInvNoBE As StreamReader = New StreamReader(vFileName, System.Text.Encoding.Default)
         Dim vInvCode As String
         Dim vYear As String
-        If srInvNoBE.EndOfStream() Then GoTo overhere
+        If srInvNoBE.EndOfStream() Then srInvNoBE.Close() : GoTo overhere
         vInvCode = srInvNoBE.ReadLine
         srInvNoBE.Close()
         If vInvCode = "" Then GoTo overhere

@@ -126,6 +126,9 @@ L3:
                 vSQL &= " Where OrderNO = " & QuotStr(vsOrderNo, False)
                 FitsDB.goFC.Execute(vSQL, 0)
 
+            Else
+                vrDocFiles.Close()
+                Return vbExists
             End If
         End If
 
@@ -212,8 +215,7 @@ L3:
 
                         Next
 
-                        vsRec = vrTextStream.ReadLine()
-                        iLine = iLine + 1
+                        Continue While
                 End Select
             End If
 
@@ -286,6 +288,7 @@ L3:
 L1:
         On Error Resume Next
         vrTextStream.Close()
+        vrDocFiles.Close()
 
         Return vbExists
 
@@ -360,7 +363,7 @@ L2:
                 vRec = vrDocFiles.ReadLine()
                 vlRec = vlRec + 1
                 If Len(vRec) < 1 Then
-                    Exit While
+                    GoTo L0
                 End If
 
 
@@ -384,8 +387,7 @@ L2:
 
                 Next
 
-                vRec = vrDocFiles.ReadLine()
-                vlRec = vlRec + 1
+                Continue While
             End If
 
 
@@ -487,6 +489,7 @@ L1:
         vRes = True
 
 L0:
+        On Error Resume Next
         vrDocFiles.Close()
         Return vRes
 

@@ -18,8 +18,8 @@ Partial Module bmBK3
         Dim pErrMsg As String
 
         ' Stays False if the directory or connection cannot be had. Becomes True once all nine
-        ' queries have run; a failed CSV write is only added to pErrMsg and does not turn it
-        ' False.
+        ' queries have run and every CSV write succeeded; a failed write is added to pErrMsg,
+        ' which is logged.
         DailyIDMenuBackup = False
         pErrMsg = ""
         lvBakDir = pvBakDir
@@ -195,12 +195,14 @@ Partial Module bmBK3
         End If
 
         '傳回是否備份完成
-        DailyIDMenuBackup = True
+        If pErrMsg <> "" Then Call bmADODB.WriteAPLog(App.EXEName, "DailyIDMenuBackup", pErrMsg, Nothing)
+        DailyIDMenuBackup = (pErrMsg = "")
 
 ' The error path logs through ErrorProc and leaves through here. The return value stays False if
 ' the error came before the last step.
 ExitSub:
         On Error Resume Next
+        loCnt.Close()
         Exit Function
 ErrorHandler:
         Call bmBase.ErrorProc("bmBK3_DailyIDMenuBackup")

@@ -365,8 +365,9 @@ ErrHandler:
         vSQL = vSQL & " WHERE RefCheckNo = " & QuotStr(CheckNo)
         vSQL = vSQL & "   And Len(remark) > 24 "
         goFC.Execute(vSQL)
+        On Error GoTo CheckVoid_Err
         '--
-        If goFC.Dscp = DBType.SQLite Then
+        If goFC.Dscp = DBType.SQLite Or goFC.Dscp = DBType.Postgres Then
             vSQL = "UPDATE ORDERI SET Remark = " & QuotStr(_T("作廢") & ":") & " || Qty || '|' || amt || '|' || Remark "
             vSQL = vSQL & " , UpdDate = " & gGetDate
             vSQL = vSQL & " WHERE RefCheckNo = " & QuotStr(CheckNo)
@@ -385,7 +386,7 @@ ErrHandler:
         '--VCardLog表 Vip 消費/儲值/贈值/折現 記錄
         '--    消費 = 扣回點數
         '--    贈值 = 扣回贈值 , 點數
-        If goFC.Dscp = DBType.SQLite Then
+        If goFC.Dscp = DBType.SQLite Or goFC.Dscp = DBType.Postgres Then
             vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' || TxnAmt || '|' || TxnPoint || '|' || Remark "
         Else
             vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' + CAST(TxnAmt as Varchar) + '|' + CAST(TxnPoint as varchar) + '|' + Remark "

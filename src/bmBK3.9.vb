@@ -66,7 +66,7 @@ Partial Module bmBK3
         ' listed below.
         vRemark = Mid(vRemark, 3)
         vSplitData = Split(vRemark, "|")
-        If UBound(vSplitData) < 11 Then
+        If UBound(vSplitData) < 12 Then
             vMsg = _T("備份欄位數錯誤.無法復原", "") & vbCrLf & vRemark
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function

@@ -231,6 +231,7 @@ ExitProc:
         Exit Function
 ErrorHandler:
         ErrorProc("WriteInvLast")
+        Resume ExitProc
         Resume Next
 
     End Function
@@ -261,6 +262,7 @@ ExitProc:
         Exit Function
 ErrorHandler:
         ErrorProc("WriteInvE")
+        Resume ExitProc
         Resume Next
 
     End Function
@@ -431,6 +433,7 @@ ErrorHandler:
             lsMailTo = goFC.Param("AP7EMail")
             Dim lsAP7Email2 As String = goFC.Param("AP7EMail2")
             If lsAP7Email2 <> "" Then
+                If lsMailTo <> "" Then lsMailTo = lsMailTo & ","
                 lsMailTo = lsMailTo & lsAP7Email2
             End If
         End If
@@ -532,6 +535,7 @@ ExitProc:
         Exit Function
 ErrorHandler:
         ErrorSave("SendAP7Mail")
+        Resume ExitProc
         Resume Next
 
     End Function
@@ -622,6 +626,7 @@ ExitProc:
         Exit Function
 ErrorHandler:
         ErrorSave("SendByHinet")
+        Resume ExitProc
         Resume Next
 
     End Function
@@ -712,6 +717,7 @@ ExitProc:
         Exit Function
 ErrorHandler:
         ErrorSave("SendByGMail")
+        Resume ExitProc
         Resume Next
 
     End Function

@@ -47,6 +47,8 @@ ErrorPoint:
 
     End Sub
     Function Sure(ByVal psMsg As String, Optional psTitle As String = "", Optional psOKButtonText As String = "", Optional psCancelButtonText As String = "") As Boolean
+        If Me.Visible Then Me.Hide()
+        Timer1.Enabled = False
         txtMsg.Text = psMsg
         If psTitle = "" Then
             Me.Text = _T("訊息視窗", "")
@@ -127,6 +129,7 @@ Err_Comm:
         Dim sSql As String = ""
         Dim sPar As String = ""
         ShowMsg = False
+        If Me.Visible Then Me.Hide()
         '顯示檢查查核的結果
         txtMsg.Text = psMsg
         cmdOK.Visible = False
@@ -156,6 +159,8 @@ ErrorPoint:
         Return ShowMsg
     End Function
     Public Function ShowMsg(ByVal psMsg As String, ByVal psTitle As String, ByVal psReturn As String) As Boolean
+        If Me.Visible Then Me.Hide()
+        Timer1.Enabled = False
         txtMsg.Text = psMsg
         Me.Text = psTitle
         If UCase(psReturn) = "Y" Then
@@ -220,6 +225,7 @@ ErrorPoint:
         On Error Resume Next
         miTick = miTick + 1
         If miTick > miWaitTime Then
+            Timer1.Enabled = False
             Me.Hide()
         End If
     End Sub

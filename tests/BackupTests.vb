@@ -71,6 +71,11 @@ Public Class BackupTests
         Dim lsAgain As String = Path.Combine(Start.WorkDir, "DD20261215_2.txt")
         Assert.True(DailyTXNbackup("2026/12/15", lsAgain))
         Assert.Equal(File.ReadAllText(lsFile), File.ReadAllText(lsAgain))
+
+        ' a section without rows, then the next one
+        File.WriteAllLines(lsAgain, {"TABLECSV_VCardLog", "CardNo", "TABLECSV_M_CHECK", "StoreID,OPDate", "'S09','2026/12/16'"})
+        Assert.True(LoadBK3DDfile(lsAgain, liCount))
+        Assert.Equal("1|1", liCount & "|" & Start.Scalar("SELECT count(*) FROM M_CHECK WHERE StoreID = 'S09'"))
     End Sub
 
     <Fact>
@@ -105,6 +110,10 @@ Public Class BackupTests
         Assert.Equal({"TABLECSV_TBLAREA", "AreaNo,AreaName,Remark", "1,'大廳',", "TABLECSV_MENUITEM",
                       "TypeNo,ItemNo,ItemName,ItemCode,ItemType,Price1,Price2,Price3,KPType,OpenCode,ImgFile,Remark", "2,1,'麵',,,100,,,,,,"}, lsLines.Take(6))
         Assert.Contains("'BakPath','備份路徑','BAK',", lsLines)
+
+        ' neither MENUITEM query runs: False
+        Start.Sql("DROP TABLE MENUITEM")
+        Assert.False(DailyMenuBackup("S01", Path.Combine(Start.WorkDir, "MENU2.txt")))
     End Sub
 
     <Fact>
@@ -127,6 +136,13 @@ Public Class BackupTests
                      Directory.GetFiles(lsDir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
         Assert.Equal({"GrpID,UserID,UserName,UserPwd,LoginWS,PwdUpdDate,FreezeDate,Remark", "'ADMIN','ADMIN','admin','',,#2026/12/01 00:00:00#,,", "'GUEST','GUEST','guest','',,,,"},
                      File.ReadAllLines(Path.Combine(lsDir, "ID_USER.TXT")))
+
+        ' a table's file cannot be written: False, and the failure logged
+        File.Delete(Path.Combine(lsDir, "ID_USER.TXT"))
+        Directory.CreateDirectory(Path.Combine(lsDir, "ID_USER.TXT"))
+        Assert.False(DailyIDMenuBackup(lsDir))
+        Assert.Contains("ID_USER轉出錯誤", Start.Scalar("SELECT LogMsg FROM xxAPLog WHERE Remark = 'DailyIDMenuBackup'"))
+        Start.Sql("DELETE FROM xxAPLog")
 
         gIDMENUCNTSTR = ""
         Assert.False(DailyIDMenuBackup(lsDir))
@@ -152,6 +168,9 @@ Public Class BackupTests
         Assert.True(LoadPOFile(lsDir, "POA1_S01.txt", lsStoreID, lsOrderNo))
         Assert.Equal("S01/A1", lsStoreID & "/" & lsOrderNo)
         Assert.Equal(lsOrder, Rows("PO_H") & Rows("PO_I"))
+        ' loaded again without overwrite: the order is kept as it is
+        Assert.False(LoadPOFile(lsDir, "POA1_S01.txt", lsStoreID, lsOrderNo))
+        Assert.Equal(lsOrder, Rows("PO_H") & Rows("PO_I"))
 
         ' the Object form (no RNo), loaded over the order
         Assert.True(GenPOFile(CObj(lsDir), CObj("A1")))
@@ -165,6 +184,11 @@ Public Class BackupTests
         Start.Sql("INSERT INTO PO_H (OrderNo) VALUES ('B2')")
         Assert.True(LoadPOFile(lsDir, "POB2_S01.txt", lsStoreID, lsOrderNo, True))
         Assert.Equal("0", Start.Scalar("SELECT count(*) FROM PO_H WHERE OrderNo = 'B2'"))
+
+        ' a section without rows, then the next one
+        File.WriteAllLines(Path.Combine(lsDir, "POC3_S01.txt"), {"TABLECSV_PO_H", "OrderNo,CustName", "TABLECSV_PO_I", "OrderNo,ItemName", "'C3','湯'"})
+        Assert.True(LoadPOFile(lsDir, "POC3_S01.txt", lsStoreID, lsOrderNo))
+        Assert.Equal("0|湯", Start.Scalar("SELECT (SELECT count(*) FROM PO_H WHERE OrderNo = 'C3') || '|' || group_concat(ItemName) FROM PO_I WHERE OrderNo = 'C3'"))
     End Sub
 
     <Fact>

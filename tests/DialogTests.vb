@@ -27,6 +27,21 @@ Public Class DialogTests
         Assert.False(loMsg.cmdOK.Visible)
         Pause(3)
         Assert.False(loMsg.Visible)
+        ' after the notice timed out, a question waits for its answer (given after 2.5 s)
+        Using loAnswer As New Answer(True, 2500)
+            Assert.True(loMsg.Sure("確認?"))
+            Assert.Equal({"確認?"}, loAnswer.Texts.ToArray())
+        End Using
+        ' asked while a notice still shows: the notice and its timer give way
+        Using loAnswer As New Answer(True, 2500)
+            loMsg.ShowGO("稍候", "", 0)
+            Assert.True(loMsg.Sure("確認?"))
+            loMsg.ShowGO("稍候", "", 0)
+            Assert.True(loMsg.ShowMsg("是否", "T", "Y"))
+            Assert.Equal({"確認?", "是否"}, loAnswer.Texts.ToArray())
+            loMsg.ShowGO("稍候", "", 5)
+            Assert.True(loMsg.ShowMsg("等待", 1, True))
+        End Using
     End Sub
 
     <Fact>

@@ -36,6 +36,7 @@ Public Class InvoiceBatchTests
         Assert.True(WriteInvLast("AA00000011", "AA00000010", lsLast, "AA00000249"))
         Assert.Equal("AA00000011,AA00000010,AA00000249", Text(lsDir, "InvLast.txt"))
         Assert.Equal("AA00000011", GetInvLast(lsLast))
+        Assert.False(WriteInvLast("AA00000012", "AA00000011", Path.Combine(lsDir, "None", "InvLast.txt")))
         File.WriteAllText(lsLast, "AA00000011")
         Assert.Equal("", GetInvLast(lsLast))
         Dim liLeft As Integer, lsDate As String = ""
@@ -141,9 +142,12 @@ Public Class InvoiceBatchTests
                          Function(k) GetSetting("BK3", Split(k, "\")(0), Split(k, "\")(1))))
         Assert.Equal("WS03", GetSetting("AP7", "SYS", "POSID"))
         ' Restored again over the folder the first restore left: that folder is kept aside as InvE_...
+        ' The next-batch file is not needed.
+        File.Delete(Path.Combine(lsBak, "InvNoBENext.txt"))
         Using New Answer(True)
             Assert.True(Restore(lsBak))
         End Using
+        Assert.Equal("", GetSetting("BK3", "IP", "InvNoBE_Next"))
         Dim lsKept As String = Directory.GetDirectories(Path.Combine(Start.WorkDir, "C:"), "InvE_*").Single()
         Assert.Equal(Text(lsBak, "InvData.txt"), Text(lsKept, "InvData.txt"))
         Assert.Equal(Text(lsBak, "InvData.txt"), Text(lsInvE, "InvData.txt"))

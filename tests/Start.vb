@@ -86,8 +86,9 @@ Public Class Answer
     Private ReadOnly mcHooked As New HashSet(Of Form)
     Private ReadOnly mcAnswered As New HashSet(Of Form)
 
-    Public Sub New(Optional ByVal pbOK As Boolean = True)
+    Public Sub New(Optional ByVal pbOK As Boolean = True, Optional ByVal piAfterMs As Integer = 100)
         mbOK = pbOK
+        moTimer.Interval = piAfterMs
         moTimer.Start()
     End Sub
 
