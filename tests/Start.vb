@@ -82,7 +82,7 @@ Public Class Answer
 
     Public ReadOnly Texts As New List(Of String)
     Private ReadOnly mbOK As Boolean
-    Private WithEvents moTimer As New System.Windows.Forms.Timer With {.Interval = 100}
+    Private WithEvents moTimer As New System.Windows.Forms.Timer
     Private ReadOnly mcHooked As New HashSet(Of Form)
     Private ReadOnly mcAnswered As New HashSet(Of Form)
 
