@@ -1,4 +1,4 @@
-''' <summary>Jobs 22-30: the day's backup and its load, menu/local/IDMENU exports, purchase-order files, held bill lines, purges.</summary>
+''' <summary>The day's backup and its load, menu/local/IDMENU exports, purchase-order files, held bill lines, purges.</summary>
 Public Class BackupTests
     Private Const DaySQL As String =
         "INSERT INTO M_CHECK (StoreID, OPDate, UserID, CustTotal, OrderAmt, Service, Tax, Discount, CheckAmt, CashAmt, CardAmt, SignAmt, PPayAmt, OtherAmt, POSID, Remark, FileDate, UpdDate) VALUES ('S01', '2026/12/15', 'U1', 3, 300, 30, 0, 5, 325, 299.5, 25.5, 0, 0, 0, 'WS01', 'r', '2026/12/15 10:00:00', '2026/12/15 11:00:00');" &

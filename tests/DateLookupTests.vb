@@ -1,4 +1,4 @@
-''' <summary>Jobs 5, 6, 31, 32 and 35: upgrades, business date, table numbers, look-ups and codes.</summary>
+''' <summary>Upgrades, business date, table numbers, look-ups and codes.</summary>
 Public Class DateLookupTests
     Private Function APLog(ByVal psMsg As String) As Integer
         Return CInt(Start.Scalar("SELECT count(*) FROM xxAPLog WHERE LogMsg = '" & psMsg & "'"))

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 20 and 21: the invoice printer status and the cash drawer, on the device stand-in linked
+''' The invoice printer status and the cash drawer, on the device stand-in linked
 ''' at COM&lt;n&gt; in the current folder (where the port is opened by its name), or a file for WINDRV.
 ''' </summary>
 Public Class DeviceTests

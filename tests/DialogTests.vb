@@ -1,4 +1,4 @@
-''' <summary>Job 39: the message forms shown under Xvfb, answered and timed out.</summary>
+''' <summary>The message forms shown under Xvfb, answered and timed out.</summary>
 Public Class DialogTests
     <Fact>
     Public Sub MsgFormsAnswerAndTimeOut()

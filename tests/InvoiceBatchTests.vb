@@ -1,4 +1,4 @@
-''' <summary>Jobs 15, 16 and 18: invoice number batches through the InvPost stand-in, periods, restoring the settings.</summary>
+''' <summary>Invoice number batches through the InvPost stand-in, periods, restoring the settings.</summary>
 Public Class InvoiceBatchTests
     Private Shared Function Text(ByVal psDir As String, ByVal psFile As String) As String
         Return File.ReadAllText(Path.Combine(psDir, psFile)).TrimEnd()

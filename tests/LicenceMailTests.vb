@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 2 and 3: the licence check of the start and the mail to the manager, against the AP7 cloud
+''' The licence check of the start and the mail to the manager, against the AP7 cloud
 ''' stand-in (which always refuses) on a port of the test's own, or with nothing listening.
 ''' </summary>
 Public Class LicenceMailTests

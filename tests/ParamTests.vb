@@ -1,4 +1,4 @@
-''' <summary>Jobs 4, 36, 37 and 38: starting a BK program, the xxPARAM record, parameter and registry panels.</summary>
+''' <summary>Starting a BK program, the xxPARAM record, parameter and registry panels.</summary>
 Public Class ParamTests
     Private Function Chk(ByVal psName As String, Optional ByVal pbChecked As Boolean = False) As CheckBox
         Return New CheckBox With {.Name = psName, .Checked = pbChecked}

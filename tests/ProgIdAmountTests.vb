@@ -1,4 +1,4 @@
-''' <summary>Jobs 33 and 34: program id mappings and the amount rules.</summary>
+''' <summary>Program id mappings and the amount rules.</summary>
 Public Class ProgIdAmountTests
     <Fact>
     Public Sub ProgramIdsMapBothWays()

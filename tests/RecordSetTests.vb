@@ -1,4 +1,4 @@
-''' <summary>Job 41: FitsRS and FitsConnection.Execute on the database the start opened.</summary>
+''' <summary>FitsRS and FitsConnection.Execute on the database the start opened.</summary>
 Public Class RecordSetTests
     <Fact>
     Public Sub ExecuteCountsRaisesAndReadsFields()

@@ -1,4 +1,4 @@
-''' <summary>Jobs 1 and 40: the start with the login handed over, without the right, and the program's facts.</summary>
+''' <summary>The start with the login handed over, without the right, and the program's facts.</summary>
 Public Class StartTests
     <Fact>
     Public Sub StartLogsOpensAndLoadsTheDay()
