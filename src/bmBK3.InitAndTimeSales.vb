@@ -18,7 +18,7 @@ Partial Module bmBK3
 #End Region
 
     Public Sub initBK3()
-        On Error GoTo Err1
+        On Error GoTo ErrorHandler
 
         Dim lvRS As FitsRS
         Dim lvMsg As String
@@ -312,12 +312,12 @@ Partial Module bmBK3
 
 ' After an error, ErrorProc logs it and the routine exits. Settings read before the error keep
 ' their values, and the later ones are not loaded.
-L0:
+ExitSub:
         On Error Resume Next
         Exit Sub
-Err1:
+ErrorHandler:
         Call ErrorProc("initBK")
-        GoTo L0
+        GoTo ExitSub
         Resume Next
     End Sub
 
@@ -329,7 +329,7 @@ Err1:
         '--- avPrePayAmt: 扣除訂金額
         '--- avDeductAmt: 扣除現金折讓
 
-        On Error GoTo ExitSub
+        On Error GoTo ErrorHandler
 
         ' Returns True only when the totals row exists and every query ran without error.
         CalcTimeSales = False
@@ -473,12 +473,12 @@ Err1:
 
         End If
 
-L0:
+ExitProc:
         On Error Resume Next
         Exit Function
-ExitSub:
+ErrorHandler:
         Call ErrorProc("CalcTimeSales")
-        GoTo L0
+        GoTo ExitProc
         Resume Next
 
     End Function

@@ -4,7 +4,7 @@ Partial Module bmBK3
 
 	Function SaveLocalData(ByVal pvDir As String, ByRef pvErrMsg As String) As Boolean
 		'----- 資料處理
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim vToTblDir As String
 		Dim TABLENAME As String
 		Dim FileName_Renamed As String
@@ -199,14 +199,14 @@ ExitHandler:
 		On Error Resume Next
 		Exit Function
 
-Err_Renamed:
+ErrorHandler:
 		ErrorSave("SaveLocalData", "")
 		Resume ExitHandler
 	End Function
 
 	Function xxCodeAddNew(ByVal psCodeType As String, ByVal psCode As String, ByVal psDscp As String, ByVal psRemark As String, Optional ByRef piRNo As Integer = 0) As Boolean
 		'----- 新增一筆序號
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim vSQL As String
 		Dim pvMsg As String
 
@@ -229,13 +229,13 @@ ExitHandler:
 		On Error Resume Next
 		Exit Function
 
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("xxCodeAddNew")
 		Resume ExitHandler
 	End Function
 
 	Function CheckINVRollEnd(ByRef piCountLeft As Integer) As Boolean
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim iNo As Integer
 		Dim vNextInNo As String = ""
 		CheckINVRollEnd = False
@@ -253,7 +253,7 @@ ExitHandler:
 		On Error Resume Next
 		Exit Function
 
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("CheckINVRollEnd")
 		Resume ExitHandler
 	End Function
@@ -267,7 +267,7 @@ Err_Renamed:
 		Dim K As String
 		Dim iSts As Integer
 
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		CheckINVPrint = False
 		If UCase(Mid(pvInvPrintPort, 1, 3)) <> "COM" Then
 			GoTo ExitHandler
@@ -333,26 +333,26 @@ ExitHandler:
 		PortClose(COMPORT)
 		Exit Function
 
-Err_Renamed:
+ErrorHandler:
 		ErrorSave("CheckINVPrint", "")
 		Resume ExitHandler
 	End Function
 
 	Private Function CheckNextTermFile() As Boolean
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 
 		CheckNextTermFile = False
 		CheckNextTermFile = True
 ExitHandler:
 		On Error Resume Next
 		Exit Function
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("CheckNextTermFile")
 		Resume ExitHandler
 	End Function
 
 	Public Function CheckChangeTerm() As Boolean
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim K As String
 		Dim pvInvYear As String
 		Dim pvInvTerm As String
@@ -372,14 +372,14 @@ Err_Renamed:
 ExitHandler:
 		On Error Resume Next
 		Exit Function
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("CheckChangeTerm")
 		Resume ExitHandler
 	End Function
 
 	Public Function CheckINVTerm(ByVal pvPath) As Boolean
 		'--------- 檢查下一期的 invNOBE.TXT 的Header有跟 現在的期別的號不一樣, 要抓下一期的第一個號碼
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim pvInvYear As String
 		Dim pvInvTerm As String
 		Dim pvErrMsg As String
@@ -482,13 +482,13 @@ Err_Renamed:
 ExitHandler:
 		On Error Resume Next
 		Exit Function
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("CheckINVTerm")
 		Resume ExitHandler
 	End Function
 
 	Public Function CheckInvE_Next()
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim TXTData As String
 		Dim pvErrMsg As String
 
@@ -554,13 +554,13 @@ retData:
 ExitHandler:
 		On Error Resume Next
 		Exit Function
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("bmBK3_CheckInvE_Next")
 		Resume ExitHandler
 	End Function
 
 	Public Function CheckUnSendInv(ByVal pvDir As String)
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim FileName_Renamed As String
 		Dim pvErrMsg As String
 
@@ -596,13 +596,13 @@ retData:
 ExitHandler:
 		On Error Resume Next
 		Exit Function
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("fdInvE_CheckUnSendInv")
 		Resume ExitHandler
 	End Function
 
 	Public Function CheckSendInvERR(ByVal pvDir As String)
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		Dim FileName_Renamed As String
 		Dim pvErrMsg As String
 
@@ -632,13 +632,13 @@ retData:
 ExitHandler:
 		On Error Resume Next
 		Exit Function
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("fdInvE_CheckSendInvERR")
 		Resume ExitHandler
 	End Function
 
 	Public Function getInvYearTerm(ByVal psInvDate As String, ByRef psYear As String, ByRef psTerm As String) As Boolean
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrorHandler
 		getInvYearTerm = False
 		Dim pvDate As Date
 		pvDate = CVDate(psInvDate)
@@ -662,7 +662,7 @@ Err_Renamed:
 ExitHandler:
 		On Error Resume Next
 		Exit Function
-Err_Renamed:
+ErrorHandler:
 		ErrorProc("getInvYearTerm")
 		Resume ExitHandler
 	End Function

@@ -4,7 +4,7 @@ Imports AP201.bmBase
 Partial Module bmBK3
 
     Public Function SetTblGroup(psTblName As String, psAreaNo As String) As String
-        On Error GoTo L3
+        On Error GoTo ErrorHandler
         Select Case LeftFS(psTblName, 2)
             Case _T("外賣", "")
                 Return _T("外帶", "")
@@ -41,19 +41,19 @@ Partial Module bmBK3
         End Select
 
 
-L2:
+ExitProc:
         On Error Resume Next
         Exit Function
 
-L3:
+ErrorHandler:
         ErrorProc("SetTblGroup")
-        GoTo L2
+        GoTo ExitProc
         Resume Next
     End Function
 
     Public Function LoadPOFile(pvDir As String, pvFileName As String, ByRef pvStoreID As String, ByRef pvOrderNo As String _
                                , Optional pbOverWrite As Boolean = False) As Boolean
-        On Error GoTo L2
+        On Error GoTo ErrorHandler
 
         Dim vbOK As Boolean
         Dim vbExists As Boolean = False
@@ -171,7 +171,7 @@ L3:
                 Select Case UCase(vsTableName)
                     Case "DELETE"
                         vbExists = True
-                        GoTo L1
+                        GoTo ExitProc
 
                     Case Else
 
@@ -181,7 +181,7 @@ L3:
 
                         If vbOK = False Then
                             vsMsg = "Table" & _T("不存在", "") & ",TableName = " & vsTableName
-                            GoTo L1
+                            GoTo ExitProc
                         End If
 
                         vlRec = 0
@@ -193,7 +193,7 @@ L3:
 
                         If Len(vsRec) < 1 Then
                             vsMsg = _T("欄位定義行的格式錯誤", "") & ",TableName = " & vsTableName
-                            GoTo L1
+                            GoTo ExitProc
                         End If
 
                         idxRNO = -1
@@ -285,21 +285,21 @@ L3:
         vbData = True
         vbExists = True
 
-L1:
+ExitProc:
         On Error Resume Next
         vrTextStream.Close()
         vrDocFiles.Close()
 
         Return vbExists
 
-L2:
+ErrorHandler:
         ErrorProc("LoadPOFile:" & vSQL)
-        GoTo L1
+        GoTo ExitProc
         Resume Next
     End Function
 
     Public Function LoadBK3DDfile(psFileName As String, ByRef piRecCount As Integer)
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
         LoadBK3DDfile = False
 
         Dim vsMsg As String
@@ -363,7 +363,7 @@ L2:
                 vRec = vrDocFiles.ReadLine()
                 vlRec = vlRec + 1
                 If Len(vRec) < 1 Then
-                    GoTo L0
+                    GoTo ExitProc
                 End If
 
 
@@ -455,24 +455,24 @@ L2:
         piRecCount = vlCount
         LoadBK3DDfile = True
 
-L0:
+ExitProc:
         On Error Resume Next
         vrDocFiles.Close()
 
         Exit Function
 
 
-L1:
+ErrorHandler:
         vsMsg = "LoadDDfile_" & vsDDfileName & "_ERR> Line: " & vlRec & ", Rec: " & vlCount
         ErrorProc(vsMsg)
-        GoTo L0
+        GoTo ExitProc
         Resume Next
 
     End Function
 
     Public Function getShiftName(pvShiftID As String, ByRef pvShiftName As String) As Boolean
 
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
         Dim vRes As Boolean = False
 
         vSQL = "Select * "
@@ -482,20 +482,20 @@ L1:
         Dim vrDocFiles As FitsRS
         vrDocFiles = FitsDB.goFC.Execute(vSQL, 0)
         If vrDocFiles.[EOF] = True Then
-            GoTo L0
+            GoTo ExitProc
         End If
 
         pvShiftName = vrDocFiles("ShiftName") & ""
         vRes = True
 
-L0:
+ExitProc:
         On Error Resume Next
         vrDocFiles.Close()
         Return vRes
 
-L1:
+ErrorHandler:
         ErrorProc("getShiftName")
-        GoTo L0
+        GoTo ExitProc
 
         Resume Next
     End Function
