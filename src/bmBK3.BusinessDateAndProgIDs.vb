@@ -331,7 +331,7 @@ ErrorHand:
             CheckInvNOBENext = True
         Else
             sPrg = "InvPost GetNext " & sYear & "," & sTerm
-            StartProg(sPrg, "", 0)
+            StartProg(sPrg, "", vbHide)
         End If
 
         Exit Function

@@ -7,7 +7,7 @@ Partial Module bmBK3
 		On Error GoTo ErrorHandler
 		Dim vToTblDir As String
 		Dim TABLENAME As String
-		Dim FileName_Renamed As String
+		Dim vFileName As String
 		Dim LogMsg As String
 		Dim objRS As FitsRS
 
@@ -25,20 +25,20 @@ Partial Module bmBK3
 			'----- 轉出 TABLE
 			'----- 5.1 轉出 BKTABLE.AREANO
 			TABLENAME = "TBLAREA"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT AreaNo, AreaName, Remark"
 			vSQL = vSQL & " FROM TBLAREA ORDER BY AreaNo"
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 
 			'----- 5.2 轉出 TBLINFO
 			TABLENAME = "TBLINFO"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT AreaNo, TblNo, TblName, TblType"
 			vSQL = vSQL & " , TblSeat, 0 as SeqCount, DispTop, DispLeft"
 			vSQL = vSQL & " , DispWidth, DispHeight, Remark"
@@ -46,27 +46,27 @@ Partial Module bmBK3
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 
 			'----- 5.4 轉出 MENUTYPE
 			TABLENAME = "MENUTYPE"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT TypeNo, TypeName, Price1Cap, "
 			vSQL = vSQL & " Price2Cap , Price3Cap, Discount, Remark"
 			vSQL = vSQL & " FROM MENUTYPE ORDER BY TypeNo"
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			'-- 5.5 轉出 MENUITEM
 			TABLENAME = "MENUITEM"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT TypeNo, ItemNo, ItemName, ItemCode, "
 			vSQL = vSQL & " ItemType, Price1, Price2, Price3,"
 			vSQL = vSQL & " KPtype , OpenCode, ImgFile, Remark, CtrlFlag, AvailTime "
@@ -74,117 +74,117 @@ Partial Module bmBK3
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 
 			'----- 5.6 MENUNOTE
 			TABLENAME = "MENUNOTE"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT TypeNo, ListNo, ItemNote, Remark"
 			vSQL = vSQL & " FROM MENUNOTE ORDER BY TypeNo, ListNo"
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			TABLENAME = "KPORT"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT KPort, KPortType, KPortName, PrintList, PrintItem, Remark"
 			vSQL = vSQL & " FROM KPORT " & " ORDER BY KPort"
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			TABLENAME = "MATLIST"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT MatNo, MatType, MatName, "
 			vSQL = vSQL & " MatUnit, MatPrice, Remark"
 			vSQL = vSQL & " FROM MATLIST ORDER BY MatNo, MatName"
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			TABLENAME = "MATUSAGE"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT MatName, ItemName, UQty1, "
 			vSQL = vSQL & " UQty2, UQty3, Remark, StkNo, UUnit"
 			vSQL = vSQL & " FROM MATUSAGE ORDER BY MatName, ItemName"
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			TABLENAME = "SHIFT"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT ShiftID, ShiftName, TimeB, TimeE, Remark"
 			vSQL = vSQL & " FROM SHIFT " & " ORDER BY ShiftID "
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			TABLENAME = "RPTTIMESET"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT ListNo, RptTimeName, TimeB, TimeE, Remark"
 			vSQL = vSQL & "  From RPTTIMESET"
 			vSQL = vSQL & " ORDER BY ListNo"
 
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			TABLENAME = "xxCODETYPE"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT CodeType, CodeDscp, SysFlag, CodeLen"
 			vSQL = vSQL & " FROM xxCODETYPE ORDER BY CodeType"
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 
 			TABLENAME = "xxCODE"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT CodeType, Code, Dscp, Remark, ProgCode"
 			vSQL = vSQL & " FROM xxCODE " & " ORDER BY CodeType, Code"
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 			TABLENAME = "xxPARAM"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			vSQL = "SELECT ParamID, ParamName, ParamValue, Remark"
 			vSQL = vSQL & " FROM xxPARAM " & " ORDER BY RNo"
 			objRS = goFC.Execute(vSQL, 0)
 			If objRS.EOF = False Then
-				If objRS.WriteToCSV(FileName_Renamed, "", False) = False Then
+				If objRS.WriteToCSV(vFileName, "", False) = False Then
 					LogMsg = LogMsg & vbCrLf & TABLENAME & _T("-轉出錯誤", "")
 				End If
 			End If
 
 			TABLENAME = "BKINI"
-			FileName_Renamed = vToTblDir & "\" & TABLENAME & ".TXT"
+			vFileName = vToTblDir & "\" & TABLENAME & ".TXT"
 			If FileExists(App.Path & "\..\DAT\IDPARAM.INI") Then
-				FileCopy(App.Path & "\..\DAT\IDPARAM.INI", FileName_Renamed)
+				FileCopy(App.Path & "\..\DAT\IDPARAM.INI", vFileName)
 			End If
 
 			If LogMsg <> "" Then
@@ -260,11 +260,11 @@ ErrorHandler:
 
 	Function CheckINVPrint(ByVal pvInvPrintType As String, ByVal pvInvPrintPort As String) As Boolean
 		Dim COMPORT As IntPtr
-		Dim Text As String
+		Dim vMsg As String
 		Dim iStatus As Integer
 		Dim Buffer() As Byte
 		Dim SizeRead As Integer
-		Dim K As String
+		Dim vCmd As String
 		Dim iSts As Integer
 
 		On Error GoTo ErrorHandler
@@ -272,25 +272,25 @@ ErrorHandler:
 		If UCase(Mid(pvInvPrintPort, 1, 3)) <> "COM" Then
 			GoTo ExitHandler
 		End If
-		Text = ""
+		vMsg = ""
 		If UCase(Mid(pvInvPrintPort, 1, 3)) <> "COM" Then
 			If UCase(Mid(pvInvPrintPort, 1, 3)) <> "LPT" Then
-				Text = _T("只支援 COM/LPT 連接埠:", "") & pvInvPrintPort
-				WriteLog("CheckInvPrint:" & Text)
+				vMsg = _T("只支援 COM/LPT 連接埠:", "") & pvInvPrintPort
+				WriteLog("CheckInvPrint:" & vMsg)
 				GoTo OpenError
 			End If
 		End If
 		If PortOpen(pvInvPrintPort, COMPORT, 9600, 0, 1000, 8) = False Then
-			Text = _T("無法開啟連接埠:", "") & pvInvPrintPort
-			WriteLog("CheckInvPrint:" & Text)
+			vMsg = _T("無法開啟連接埠:", "") & pvInvPrintPort
+			WriteLog("CheckInvPrint:" & vMsg)
 			GoTo OpenError
 		End If
 		DoEvents()
 
 		Select Case pvInvPrintType
 			Case "RP420", "DAYEH", "FE", "CF", "T70E2" '送出檢查指令
-				K = ""
-				PortPut(COMPORT, K)
+				vCmd = ""
+				PortPut(COMPORT, vCmd)
 				Pause(0.1)
 
 
@@ -298,29 +298,29 @@ ErrorHandler:
 
 				SizeRead = 0
 				If PortRead(COMPORT, Buffer, 3, SizeRead) = False Then '3個Byte
-					Text = _T("連接埠無法讀取:", "") & pvInvPrintPort
-					WriteLog("CheckInvPrint:" & Text)
+					vMsg = _T("連接埠無法讀取:", "") & pvInvPrintPort
+					WriteLog("CheckInvPrint:" & vMsg)
 					GoTo CheckINVPrintError
 				End If
 				If SizeRead < 1 Then
-					Text = _T("連接埠無回應", "")
-					WriteLog("CheckInvPrint:" & Text)
+					vMsg = _T("連接埠無回應", "")
+					WriteLog("CheckInvPrint:" & vMsg)
 					GoTo CheckINVPrintError
 				End If
 				iSts = Buffer(0)
 				If GetBit(iSts, 3, iStatus) = False Then
-					Text = _T("狀態有問題", "")
-					WriteLog("CheckInvPrint:" & Text)
+					vMsg = _T("狀態有問題", "")
+					WriteLog("CheckInvPrint:" & vMsg)
 					GoTo CheckINVPrintError
 				End If
 				If iStatus = 1 Then
-					Text = _T("設備有問題:" & HexDumpA(Buffer, 10, " "), "")
-					WriteLog("CheckInvPrint:" & Text)
+					vMsg = _T("設備有問題:" & HexDumpA(Buffer, 10, " "), "")
+					WriteLog("CheckInvPrint:" & vMsg)
 					GoTo CheckINVPrintError
 				End If
 			Case Else
-				Text = _T("不支援此型別" & pvInvPrintType, "")
-				WriteLog("CheckInvPrint:" & Text)
+				vMsg = _T("不支援此型別" & pvInvPrintType, "")
+				WriteLog("CheckInvPrint:" & vMsg)
 				GoTo CheckINVPrintError
 		End Select
 
@@ -353,13 +353,11 @@ ErrorHandler:
 
 	Public Function CheckChangeTerm() As Boolean
 		On Error GoTo ErrorHandler
-		Dim K As String
 		Dim pvInvYear As String
 		Dim pvInvTerm As String
 		Dim pvErrMsg As String
 
 		CheckChangeTerm = False
-		K = ""
 		pvErrMsg = ""
 		pvInvTerm = ""
 		pvInvYear = ""
@@ -389,7 +387,7 @@ ErrorHandler:
 		Dim objRS As FitsRS
 		Dim pvNOBEYearTerm As String
 		'----- 檢查
-		Dim fFolder As String
+		Dim sPrg As String
 		Dim pvInvNoBE As String
 		Dim pvInputName As String
 
@@ -456,8 +454,8 @@ ErrorHandler:
 				If FileExists(pvInNextName) = False Then
 					System.IO.File.Delete(pvOutDataName)
 					DoEvents()
-					fFolder = "InvPost GetNext " & pvInvYear & "," & pvInvTerm
-					ShellAndWait(fFolder, 0, 15)
+					sPrg = "InvPost GetNext " & pvInvYear & "," & pvInvTerm
+					ShellAndWait(sPrg, vbHide, 15)
 					'---檢查 invNOBEnext.txt 發票序號設定檔是否存在
 					If FileExists(pvOutDataName) = False Then
 						pvErrMsg = _T("取下一批號碼錯誤, 檔案找不到:" & pvOutDataName, "")
@@ -471,7 +469,7 @@ ErrorHandler:
 
 				pvStartInvNo = GetSetting("BK3", "IP", "LastInvNo")
 
-				SetInvNoBE((pvPath), pvStartInvNo)
+				SetInvNoBE(pvPath, pvStartInvNo)
 
 				pvErrMsg = _T("發票換期成功:" & pvInvTerm, "")
 				WriteAPLog(App.EXEName, "CheckInvTerm", pvErrMsg, Nothing)
@@ -517,7 +515,7 @@ ErrorHandler:
 			pvInNextName = pvPath & "\InvNoBENext.txt"
 			If FileExists(pvInNextName) = False Then
 				TXTData = "GetNext " & pvYear & "," & pvTerm
-				StartProg("InvPost.exe", TXTData, 0)
+				StartProg("InvPost.exe", TXTData, vbHide)
 				pvErrMsg = _T("下載下一批發票:", "") & TXTData
 				WriteLog(pvErrMsg)
 				WriteAPLog(App.EXEName, "CheckinvE_Next", pvErrMsg, Nothing)
@@ -542,7 +540,7 @@ ErrorHandler:
 					pvInTermName = pvPath & "\InvNextTerm.txt"
 					If FileExists(pvInTermName) = False Then '要取下期的號碼
 						TXTData = "GetTerm " & pvYear & "," & pvTerm
-						StartProg("InvPost.exe", TXTData, 0)
+						StartProg("InvPost.exe", TXTData, vbHide)
 						pvErrMsg = _T("下載下期發票:", "") & TXTData
 						WriteLog(pvErrMsg)
 					End If
@@ -561,7 +559,7 @@ ErrorHandler:
 
 	Public Function CheckUnSendInv(ByVal pvDir As String)
 		On Error GoTo ErrorHandler
-		Dim FileName_Renamed As String
+		Dim vFileName As String
 		Dim pvErrMsg As String
 
 		Dim tTime As Date
@@ -576,15 +574,15 @@ ErrorHandler:
 		If DirExists(pvDir) = False Then
 			GoTo retData
 		End If
-		FileName_Renamed = Dir(pvDir & "\*.txt")
+		vFileName = Dir(pvDir & "\*.txt")
 		UNSendCount = 0
-		Do While FileName_Renamed <> ""
-			tTime = System.IO.File.GetLastWriteTime(pvDir & "\" & FileName_Renamed)
+		Do While vFileName <> ""
+			tTime = System.IO.File.GetLastWriteTime(pvDir & "\" & vFileName)
 			CheckCount = DateDiff("d", tTime, Date.Now)
 			If CheckCount > 0 Then
 				UNSendCount = UNSendCount + 1
 			End If
-			FileName_Renamed = Dir()
+			vFileName = Dir()
 		Loop
 		If UNSendCount > 0 Then
 			pvErrMsg = _T("有", "") & UNSendCount & _T("張發票超過1日未上傳", "")
@@ -603,7 +601,7 @@ ErrorHandler:
 
 	Public Function CheckSendInvERR(ByVal pvDir As String)
 		On Error GoTo ErrorHandler
-		Dim FileName_Renamed As String
+		Dim vFileName As String
 		Dim pvErrMsg As String
 
 		Dim UNSendCount As Integer
@@ -615,11 +613,11 @@ ErrorHandler:
 		If DirExists(pvDir) = False Then
 			GoTo retData
 		End If
-		FileName_Renamed = Dir(pvDir & "\*.txt")
+		vFileName = Dir(pvDir & "\*.txt")
 		UNSendCount = 0
-		Do While FileName_Renamed <> ""
+		Do While vFileName <> ""
 			UNSendCount = UNSendCount + 1
-			FileName_Renamed = Dir()
+			vFileName = Dir()
 		Loop
 		pvErrMsg = ""
 		If UNSendCount > 0 Then
