@@ -55,10 +55,10 @@ ErrorHandler:
                                , Optional pbOverWrite As Boolean = False) As Boolean
         On Error GoTo ErrorHandler
 
-        Dim vbOK As Boolean
-        Dim vbExists As Boolean = False
+        Dim vbTableExists As Boolean
+        Dim vbLoaded As Boolean = False
 
-        Dim vrDocFiles As FitsRS
+        Dim vrOrder As FitsRS
         Dim vsMsg As String
 
         Dim vsFullFileName As String = ""
@@ -67,21 +67,21 @@ ErrorHandler:
 
 
         If pvDir = "" Then
-            Return vbExists
+            Return vbLoaded
         End If
 
         If DirExists(pvDir) = False Then
-            Return vbExists
+            Return vbLoaded
         End If
 
         If pvFileName = "" Then
-            Return vbExists
+            Return vbLoaded
         End If
 
         vsFullFileName = AddBackslash(pvDir, "\") & pvFileName
 
         If FileExists(vsFullFileName) = False Then
-            Return vbExists
+            Return vbLoaded
         End If
 
         vsDDfileName = GetFileNameNoExt(pvFileName)
@@ -93,10 +93,10 @@ ErrorHandler:
         Dim vsStoreID As Object
         Dim vsOrderNo As Object
 
-        Dim pvPos As Object = InStr(1, vsDDfileName, "_", vbTextCompare)
-        If pvPos > 1 Then
-            vsStoreID = Mid(vsDDfileName, pvPos + 1)
-            vsOrderNo = Mid(vsDDfileName, 1, pvPos - 1)
+        Dim vPos As Object = InStr(1, vsDDfileName, "_", vbTextCompare)
+        If vPos > 1 Then
+            vsStoreID = Mid(vsDDfileName, vPos + 1)
+            vsOrderNo = Mid(vsDDfileName, 1, vPos - 1)
         Else
             vsOrderNo = vsDDfileName
             vsStoreID = ""
@@ -107,14 +107,14 @@ ErrorHandler:
 
 
         If UCase(Mid(pvFileName, 1, 2)) <> "PO" Then
-            Return vbExists
+            Return vbLoaded
         End If
 
         vSQL = "Select * from PO_H "
         vSQL &= " Where OrderNO = " & QuotStr(vsOrderNo, False)
-        vrDocFiles = FitsDB.goFC.Execute(vSQL, 0)
+        vrOrder = FitsDB.goFC.Execute(vSQL, 0)
 
-        If vrDocFiles.[EOF] = False Then
+        If vrOrder.[EOF] = False Then
 
             If pbOverWrite = True Then
 
@@ -127,8 +127,8 @@ ErrorHandler:
                 FitsDB.goFC.Execute(vSQL, 0)
 
             Else
-                vrDocFiles.Close()
-                Return vbExists
+                vrOrder.Close()
+                Return vbLoaded
             End If
         End If
 
@@ -170,16 +170,16 @@ ErrorHandler:
                 ' 是否刪除資料表
                 Select Case UCase(vsTableName)
                     Case "DELETE"
-                        vbExists = True
+                        vbLoaded = True
                         GoTo ExitProc
 
                     Case Else
 
 
                         ' 確定 vsTableName 存在
-                        vbOK = FitsDB.goFC.TableExists(vsTableName)
+                        vbTableExists = FitsDB.goFC.TableExists(vsTableName)
 
-                        If vbOK = False Then
+                        If vbTableExists = False Then
                             vsMsg = "Table" & _T("不存在", "") & ",TableName = " & vsTableName
                             GoTo ExitProc
                         End If
@@ -283,14 +283,14 @@ ErrorHandler:
 
 
         vbData = True
-        vbExists = True
+        vbLoaded = True
 
 ExitProc:
         On Error Resume Next
         vrTextStream.Close()
-        vrDocFiles.Close()
+        vrOrder.Close()
 
-        Return vbExists
+        Return vbLoaded
 
 ErrorHandler:
         ErrorProc("LoadPOFile:" & vSQL)
@@ -303,16 +303,16 @@ ErrorHandler:
         LoadBK3DDfile = False
 
         Dim vsMsg As String
-        Dim vrDocFiles As System.IO.StreamReader
+        Dim vrTextStream As System.IO.StreamReader
         Dim vRec As Object
         Dim vlRec As Integer
         Dim vlCount As Integer
         Dim vsDDfileName As Object = GetFileName(psFileName)
 
-        Dim vsFields As String
+        Dim vsValues As String
         Dim vsTableName As String
         Dim vtAry As Object
-        Dim vlCnt As Integer
+        Dim vlFirstCol As Integer
 
         Dim vsDDfileDate As Object = Mid(vsDDfileName, 3, 8)
 
@@ -326,20 +326,20 @@ ErrorHandler:
         End If
 
 
-        vrDocFiles = New System.IO.StreamReader(psFileName, System.Text.Encoding.Default)
+        vrTextStream = New System.IO.StreamReader(psFileName, System.Text.Encoding.Default)
 
         vsTableName = ""
-        vsFields = ""
+        vsValues = ""
         vlRec = 0
 
-        Dim idxDATADATE As Integer
-        Dim idxINPTDATE As Integer
+        Dim idxFILEDATE As Integer
+        Dim idxUPDDATE As Integer
         ' 處理欄位出現在第幾筆.
 
-        Dim vsFldRec As String = ""
+        Dim vsFields As String = ""
 
-        While Not vrDocFiles.EndOfStream
-            vRec = vrDocFiles.ReadLine()
+        While Not vrTextStream.EndOfStream
+            vRec = vrTextStream.ReadLine()
             vlRec = vlRec + 1
 
             'DLDETAIL.CSV
@@ -348,19 +348,19 @@ ErrorHandler:
 
                 vlCount = 0
 
-                idxDATADATE = -1
-                idxINPTDATE = -1
+                idxFILEDATE = -1
+                idxUPDDATE = -1
 
                 ' 相容舊版報表格式第一個欄位會多個日期欄, 故檢查欄位名稱 ...
-                vlCnt = 0
+                vlFirstCol = 0
 
                 Select Case vsTableName
                     Case "M_SLIP", "MATORDER"
-                        vlCnt = 1
+                        vlFirstCol = 1
 
                 End Select
 
-                vRec = vrDocFiles.ReadLine()
+                vRec = vrTextStream.ReadLine()
                 vlRec = vlRec + 1
                 If Len(vRec) < 1 Then
                     GoTo ExitProc
@@ -368,20 +368,20 @@ ErrorHandler:
 
 
                 vtAry = Split(vRec, ",")
-                For iX As Integer = vlCnt To UBound(vtAry, 1)
+                For iX As Integer = vlFirstCol To UBound(vtAry, 1)
                     ' 紀錄欄位出現在第幾筆.
-                    If iX = vlCnt Then
-                        vsFldRec = vtAry(vlCnt)
+                    If iX = vlFirstCol Then
+                        vsFields = vtAry(vlFirstCol)
                     Else
-                        vsFldRec = vsFldRec & "," & vtAry(iX)
+                        vsFields = vsFields & "," & vtAry(iX)
                     End If
 
                     Select Case UCase(vtAry(iX))
                         Case "FILEDATE"
-                            idxDATADATE = iX
+                            idxFILEDATE = iX
 
                         Case "UPDDATE"
-                            idxINPTDATE = iX
+                            idxUPDDATE = iX
 
                     End Select
 
@@ -392,7 +392,7 @@ ErrorHandler:
 
 
             vtAry = Split(vRec, ",")
-            For iX As Integer = vlCnt To UBound(vtAry, 1)
+            For iX As Integer = vlFirstCol To UBound(vtAry, 1)
                 If Len(vtAry(iX)) < 1 Then
                     vtAry(iX) = "NULL"
                 End If
@@ -419,7 +419,7 @@ ErrorHandler:
 
 
                             Select Case iX
-                                Case idxDATADATE, idxINPTDATE
+                                Case idxFILEDATE, idxUPDDATE
 
 
                                 Case Else
@@ -432,10 +432,10 @@ ErrorHandler:
                 End Select
 
 
-                If iX = vlCnt Then
-                    vsFields = vtAry(iX)
+                If iX = vlFirstCol Then
+                    vsValues = vtAry(iX)
                 Else
-                    vsFields = vsFields & "," & vtAry(iX)
+                    vsValues = vsValues & "," & vtAry(iX)
                 End If
 
             Next
@@ -444,8 +444,8 @@ ErrorHandler:
             vlCount = vlCount + 1
 
             vSQL = "INSERT INTO " & vsTableName
-            vSQL &= " ( " & vsFldRec & " ) "
-            vSQL &= " Values ( " & vsFields & " ) "
+            vSQL &= " ( " & vsFields & " ) "
+            vSQL &= " Values ( " & vsValues & " ) "
 
             FitsDB.goFC.Execute(vSQL, 0)
 
@@ -457,7 +457,7 @@ ErrorHandler:
 
 ExitProc:
         On Error Resume Next
-        vrDocFiles.Close()
+        vrTextStream.Close()
 
         Exit Function
 
@@ -479,18 +479,18 @@ ErrorHandler:
         vSQL &= " from SHIFT "
         vSQL &= " WHERE ShiftID = " & QuotStr(pvShiftID, False)
 
-        Dim vrDocFiles As FitsRS
-        vrDocFiles = FitsDB.goFC.Execute(vSQL, 0)
-        If vrDocFiles.[EOF] = True Then
+        Dim vrShift As FitsRS
+        vrShift = FitsDB.goFC.Execute(vSQL, 0)
+        If vrShift.[EOF] = True Then
             GoTo ExitProc
         End If
 
-        pvShiftName = vrDocFiles("ShiftName") & ""
+        pvShiftName = vrShift("ShiftName") & ""
         vRes = True
 
 ExitProc:
         On Error Resume Next
-        vrDocFiles.Close()
+        vrShift.Close()
         Return vRes
 
 ErrorHandler:
