@@ -53,7 +53,7 @@ ErrHand:
         Dim vApplyNumber As String
         Dim vCInd As Boolean
         Dim vFileName As String
-        Dim vTextFile As String
+        Dim vMsg As String
         Dim vFile1 As String
         Dim vFile2 As String
         vCInd = False
@@ -106,9 +106,9 @@ ErrHand:
         ' InvLast.txt holds "min,last,max", where last is the number passed in by the caller.
         vCString = vMinInvNo & "," & psLastInvNo & "," & vMaxInvNo
         WriteText(vCString, vFile2, Nothing)
-        vTextFile = _T("發票換批成功:" & vCString, "")
-        WriteLog(vTextFile)
-        Call WriteAPLog(App.EXEName, "SetInvNoBE", vTextFile, Nothing)
+        vMsg = _T("發票換批成功:" & vCString, "")
+        WriteLog(vMsg)
+        Call WriteAPLog(App.EXEName, "SetInvNoBE", vMsg, Nothing)
         vCInd = True
 
 overhere:
@@ -136,24 +136,24 @@ ErrHand:
         Dim vCString As String
         Dim vArray() As String
         Dim vInstID As String
-        Dim vInvYear As String
-        Dim vInvTerm As String
+        Dim vSetting As String
+        Dim vApplyNumber As String
         Dim vPOSID As String
         Dim vMinInvNo, vMaxInvNo As String
         Dim vFsr As System.IO.StreamReader
-        Dim vNextInvNo As String
+        Dim vBatchTerm As String
         Dim vDupInvDate As String
-        Dim vNextTerm As String
+        Dim vFullName As String
         vFileName = "InvData.txt"
-        vNextTerm = pvPath & "\" & vFileName
-        If Not FileExists(vNextTerm) Then
-            vMsg = _T("在備份路徑找不到發票基本設定檔", "") & vNextTerm
+        vFullName = pvPath & "\" & vFileName
+        If Not FileExists(vFullName) Then
+            vMsg = _T("在備份路徑找不到發票基本設定檔", "") & vFullName
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function
         End If
 
         vCString = ""
-        vFsr = New System.IO.StreamReader(vNextTerm, System.Text.Encoding.Default)
+        vFsr = New System.IO.StreamReader(vFullName, System.Text.Encoding.Default)
         vCString = vFsr.ReadLine
         vFsr.Close()
         vCString = Trim(vCString)
@@ -168,8 +168,8 @@ ErrHand:
         ' POS ID. Fewer fields raise an error and return False.
         vInstID = vArray(0)
         vPOSID = vArray(1)
-        vInvYear = GetSetting("BK3", "IP", "BNO", "")
-        If vInvYear <> vInstID Then
+        vSetting = GetSetting("BK3", "IP", "BNO", "")
+        If vSetting <> vInstID Then
             vMsg = _T("本機設定與備份資料不符:商家統編", "")
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function
@@ -182,14 +182,14 @@ ErrHand:
         'Check The InvNoBE.txt
         pvPath = AddBackslash(pvPath, "\")
         vFileName = "InvNoBE.txt"
-        vNextTerm = pvPath & vFileName
-        If Not FileExists(vNextTerm) Then
-            vMsg = _T("在備份路徑找不到本批發票設定資料,請重新取號", "") & vNextTerm
+        vFullName = pvPath & vFileName
+        If Not FileExists(vFullName) Then
+            vMsg = _T("在備份路徑找不到本批發票設定資料,請重新取號", "") & vFullName
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function
         End If
 
-        vFsr = New System.IO.StreamReader(vNextTerm, System.Text.Encoding.Default)
+        vFsr = New System.IO.StreamReader(vFullName, System.Text.Encoding.Default)
         vCString = vFsr.ReadLine
         vFsr.Close()
         vCString = Trim(vCString)
@@ -203,17 +203,17 @@ ErrHand:
         vArray = Split(vCString, ",")
         vMinInvNo = vArray(0)
         vMaxInvNo = vArray(1)
-        vInvTerm = vArray(2)
-        vNextInvNo = vArray(4)
+        vApplyNumber = vArray(2)
+        vBatchTerm = vArray(4)
 
-        vInvYear = GetSetting("BK3", "IP", "MinInvNo", "")
-        If vInvYear <> vMinInvNo Then
+        vSetting = GetSetting("BK3", "IP", "MinInvNo", "")
+        If vSetting <> vMinInvNo Then
             vMsg = _T("發票起號:本機設定與備份資料不符,請重新取號", "")
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function
         End If
-        vInvYear = GetSetting("BK3", "IP", "MaxInvNo", "")
-        If vInvYear <> vMaxInvNo Then
+        vSetting = GetSetting("BK3", "IP", "MaxInvNo", "")
+        If vSetting <> vMaxInvNo Then
             vMsg = _T("發票迄號:本機設定與備份資料不符,請重新取號", "")
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function
@@ -235,7 +235,7 @@ ErrHand:
         ' Field 4 of the batch file must equal the two-month period of the operating date. For
         ' example, operating month 7 or 8 gives "07-08". On a mismatch the POS setting is set to
         ' InvNextTerm before the message is shown, and the check fails.
-        If vCheckTerm <> vNextInvNo Then
+        If vCheckTerm <> vBatchTerm Then
             SaveSetting("BK3", "IP", "POS", "InvNextTerm")
             vMsg = _T("發票期別檢查不符, 請檢查電子發票設定或系統營業日, 重新進入收銀作業", "")
             frmMsg.ShowMsg(vMsg, "", False)
@@ -243,14 +243,14 @@ ErrHand:
         End If
 
         vFileName = "InvLast.txt"
-        vNextTerm = pvPath & vFileName
-        If Not FileExists(vNextTerm) Then
-            vMsg = _T("在備份路徑找不到下一張發票號碼,請重新取號", "") & vNextTerm
+        vFullName = pvPath & vFileName
+        If Not FileExists(vFullName) Then
+            vMsg = _T("在備份路徑找不到下一張發票號碼,請重新取號", "") & vFullName
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function
         End If
 
-        vFsr = New System.IO.StreamReader(vNextTerm, System.Text.Encoding.Default)
+        vFsr = New System.IO.StreamReader(vFullName, System.Text.Encoding.Default)
         vCString = vFsr.ReadLine
         vFsr.Close()
         vCString = Trim(vCString)
@@ -512,7 +512,7 @@ ErrHand:
                                ByVal psTblName As String, _
                                ByRef piTblSeq As Integer) As Boolean
         On Error GoTo ErrHand
-        Dim vTextFile, vCString, vCString2, vCString3 As String
+        Dim vMsg, vCString, vCString2, vCString3 As String
         Dim vDate As Date
         Dim vHO As String
         Dim vExpiredNo As String
@@ -552,8 +552,8 @@ ErrHand:
 ' limit, so it ends only on a free number or a failed draw.
 LoopHere:
         If goFC.GetNextXXNo(vHO, vNoByDate, vLine, vExpiredNo) = False Then
-            vTextFile = _T("取號錯誤", "") & ":" & vCString & psAreaNo & "/" & psTblNo & "/" & psTblName
-            WriteLog(vTextFile)
+            vMsg = _T("取號錯誤", "") & ":" & vCString & psAreaNo & "/" & psTblNo & "/" & psTblName
+            WriteLog(vMsg)
             GoTo getOut
         End If
 
@@ -562,8 +562,8 @@ LoopHere:
         vCString2 = vCString2 & " And OrderPID  = " & QuotStr(vPID, False)
         vRs = goFC.Execute(vCString2, 0)
         If Not vRs.EOF Then
-            vTextFile = _T("有重覆編號", "") & ":" & psAreaNo & "/" & psTblNo & "/" & psTblName & "/" & vLine
-            WriteLog(vTextFile)
+            vMsg = _T("有重覆編號", "") & ":" & psAreaNo & "/" & psTblNo & "/" & psTblName & "/" & vLine
+            WriteLog(vMsg)
             goto LoopHere
         End If
         piTblSeq = vLine
