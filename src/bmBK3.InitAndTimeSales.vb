@@ -26,11 +26,11 @@ Partial Module bmBK3
 
         '初始化BK 系統參數
 
-        Dim s As String = ""
+        Dim lvValue As String = ""
         ' If VIPPointRate is missing, gdVIPPointRate keeps its previous value.
-        If Not goFC.GetParamValue("VIPPointRate", s) Then
+        If Not goFC.GetParamValue("VIPPointRate", lvValue) Then
         Else
-            gdVIPPointRate = ValFS(s)
+            gdVIPPointRate = ValFS(lvValue)
         End If
 
         '從BK3中移入--
@@ -109,10 +109,10 @@ Partial Module bmBK3
             gvInvNoPrintS2 = UCase(gvInvNoPrintS2)
         End If
         ''''出單機字型大小, 如不指定者設定=14
-        If (Not goFC.GetParamValue("KPFontSize", s)) Then
+        If (Not goFC.GetParamValue("KPFontSize", lvValue)) Then
             gvKPFontSize = 14
         Else
-            gvKPFontSize = CInt(ValFS(s))
+            gvKPFontSize = CInt(ValFS(lvValue))
         End If
         ' Sizes outside 5 to 30 fall back to 14, and that includes an unparseable value that
         ' converts to 0.
@@ -337,13 +337,9 @@ ErrorHandler:
         Dim lvRS As FitsRS
         Dim lvMsg As String = ""
 
-        Dim lvServiceAmt, lvCountCheck, lvCheckAmt, lvCustTotal, lvDeductAMT, lvTaxAmt As Object
+        Dim lvCountCheck, lvCheckAmt, lvCustTotal, lvDeductAMT, lvTaxAmt As Object
         Dim lvCashOutAmt, lvPrePayAmt, lvNIAmt As Object
         Dim lvCrit As Object
-
-        Dim lvOPDate As Object
-
-        lvOPDate = pvOPDate '//日期++
 
         '////////////////////////////////////////////////////////
         '//清空記數
@@ -391,8 +387,7 @@ ErrorHandler:
             lvMsg = "沒有當日交易資料"
         Else
             lvCheckAmt = ValFS(lvRS("CheckAmt") & "")
-            ' lvServiceAmt holds the CustTotal sum, not the Service sum.
-            lvServiceAmt = ValFS(lvRS("CustTotal") & "")
+            lvCustTotal = ValFS(lvRS("CustTotal") & "")
             lvDeductAMT = ValFS(lvRS("DeductAmt") & "")
             lvTaxAmt = ValFS(lvRS("TaxAmt") & "") '//2013.10.28
             pvDeductAmt = lvDeductAMT
@@ -403,10 +398,10 @@ ErrorHandler:
 
             ' When no customer counts were entered the sum is 0, so the number of checks stands in
             ' as the customer total.
-            If (lvServiceAmt = 0) Then
+            If (lvCustTotal = 0) Then
                 pvCustTotal = lvCountCheck
             Else
-                pvCustTotal = lvServiceAmt
+                pvCustTotal = lvCustTotal
             End If
 
             pvCheckCount = lvCountCheck
