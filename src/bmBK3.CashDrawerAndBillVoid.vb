@@ -190,7 +190,7 @@ ErrHandler:
     Public Function CheckVoid(ByVal psCheckNo As String) As Boolean
         On Error GoTo CheckVoid_Err
         '</EhHeader>
-        Dim nTableNo As Integer
+        Dim nRecAffected As Integer
         Dim rsOCHECK As FitsRS
         Dim CheckNo As String
         Dim BackupData As String
@@ -198,10 +198,10 @@ ErrHandler:
         Dim vOrderPID As Object
         Dim rsORDERH As FitsRS
         Dim vRNo As Object
-        Dim RefCheckNo As String
+        Dim OldRemark As String
         Dim vErrMsg As String
 
-        RefCheckNo = ""
+        OldRemark = ""
         CheckVoid = False
         CheckNo = psCheckNo
         ' This prefix is written into OCHECK.Remark, and the check at the Remark prefix below uses
@@ -281,9 +281,9 @@ ErrHandler:
             '--36 - Misc Income 事項2由POS_CheckPatch2 處理
             BackupData = BackupData & rsOCHECK("MiscAmt")
             '--
-            RefCheckNo = rsOCHECK("Remark") & ""
+            OldRemark = rsOCHECK("Remark") & ""
             ' A bill already voided leaves through ErrPart with False and nothing updated.
-            If Left(RefCheckNo, Len(_T("作廢"))) = _T("作廢") Then
+            If Left(OldRemark, Len(_T("作廢"))) = _T("作廢") Then
                 vMsg = _T("本筆帳單已作廢, 不需重覆作業")
                 '--
                 Call WriteAPLog(App.EXEName, _T("帳單作廢"), CheckNo & bmBase.vMsg)
@@ -299,10 +299,10 @@ ErrHandler:
                             _T("備份欄位過長") & "(" & BackupData & "), " & _T("已縮小為40碼") & CheckNo)
         End If
         ' The old Remark is kept in StoreID, limited to 12 characters.
-        If Len(RefCheckNo) > 12 Then
+        If Len(OldRemark) > 12 Then
             Call WriteAPLog(App.EXEName, _T("帳單作廢"),
-                            _T("備份欄位過長") & "(" & RefCheckNo & "), " & _T("已縮小為12碼") & CheckNo)
-            RefCheckNo = Left(RefCheckNo, 12)
+                            _T("備份欄位過長") & "(" & OldRemark & "), " & _T("已縮小為12碼") & CheckNo)
+            OldRemark = Left(OldRemark, 12)
         End If
         '--2.Update OCHECK
         vSQL = "UPDATE OCHECK SET DelMark = 'X' "
@@ -310,16 +310,16 @@ ErrHandler:
         vSQL = vSQL & " , CheckAmt = 0, CustTotal = 0 , CashAmt = 0"
         vSQL = vSQL & " , PayAmt1 = 0, PayAmt2 = 0, PayAmt3 = 0, PayAmt4 = 0 "
         vSQL = vSQL & " , DeductAmt = 0 , MiscAmt = 0 "
-        vSQL = vSQL & " , StoreID = " & QuotStr(RefCheckNo)
+        vSQL = vSQL & " , StoreID = " & QuotStr(OldRemark)
         vSQL = vSQL & " , Remark = " & QuotStr(BackupData)
         vSQL = vSQL & " , UserID = " & QuotStr(gUserID)
         vSQL = vSQL & " , UpdDate = " & goFC.GetDateString
         '--
         vSQL = vSQL & " WHERE CheckNo = " & QuotStr(CheckNo)
-        ' Execute fills nTableNo. A value below 1 is treated as no bill row updated, which is
+        ' Execute fills nRecAffected. A value below 1 is treated as no bill row updated, which is
         ' logged without stopping.
-        goFC.Execute(vSQL, nTableNo)
-        If nTableNo < 1 Then
+        goFC.Execute(vSQL, nRecAffected)
+        If nRecAffected < 1 Then
             vMsg = _T("修改帳單記錄錯誤") & ":" & CheckNo
             Call WriteAPLog(App.EXEName, _T("帳單作廢"), bmBase.vMsg)
         Else
