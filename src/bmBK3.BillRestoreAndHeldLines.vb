@@ -11,11 +11,11 @@ Partial Module bmBK3
         Dim vRec As Integer
         Dim mRS As FitsRS
         Dim mRS2 As FitsRS
-        Dim vPrice As Object
+        Dim vTxnAmt As Object
         Dim vQty As Object
         Dim vAmt As Object
         Dim vStatus As Object
-        Dim vPrice2 As Object
+        Dim vTxnPoint As Object
         Dim vQty2 As Object
         Dim vStatus2 As Object
         Dim vRNo As Object
@@ -34,7 +34,6 @@ Partial Module bmBK3
         Dim vPayAmt2 As String
         Dim vPayAmt3 As String
         Dim vPayAmt4 As String
-        Dim vTax2 As String
         Dim vDeductAmt As String
         Dim vMiscAmt As String
         Dim vRemark As String
@@ -75,7 +74,7 @@ Partial Module bmBK3
         vOrderAmt = ValFS(vSplitData(0))
         vService = ValFS(vSplitData(1))
         vDiscount = ValFS(vSplitData(2))
-        vTax2 = ValFS(vSplitData(3))
+        vTax = ValFS(vSplitData(3))
         vCheckAmt = ValFS(vSplitData(4))
         vCustTotal = ValFS(vSplitData(5))
         vCashAmt = ValFS(vSplitData(6))
@@ -86,13 +85,11 @@ Partial Module bmBK3
         vDeductAmt = ValFS(vSplitData(11))
         vMiscAmt = ValFS(vSplitData(12))
 
-        vStoreID = vStoreID
-
         vSQL = "UPDATE OCHECK SET DelMark = '' "
         vSQL = vSQL & " , OrderAmt = " & vOrderAmt
         vSQL = vSQL & " , Service = " & vService
         vSQL = vSQL & " , Discount = " & vDiscount
-        vSQL = vSQL & " , Tax = " & vTax2
+        vSQL = vSQL & " , Tax = " & vTax
         vSQL = vSQL & " , CheckAmt = " & vCheckAmt
         vSQL = vSQL & " , CustTotal = " & vCustTotal
         vSQL = vSQL & " , CashAmt = " & vCashAmt
@@ -184,12 +181,12 @@ Next_ORDERI:
                 GoTo Next_VCardLog
             End If
             'TxnAmt|TxnPoint|Remark
-            vPrice = ValFS(Mid(vSplitData(0), Len(_T("作廢", "")) + 2))
-            vPrice2 = ValFS(vSplitData(1))
+            vTxnAmt = ValFS(Mid(vSplitData(0), Len(_T("作廢", "")) + 2))
+            vTxnPoint = ValFS(vSplitData(1))
             vStoreID = vSplitData(2)
 
-            vSQL = "UPDATE VCardLog SET  TxnAmt = " & vPrice
-            vSQL = vSQL & " , TxnPoint = " & vPrice2
+            vSQL = "UPDATE VCardLog SET  TxnAmt = " & vTxnAmt
+            vSQL = vSQL & " , TxnPoint = " & vTxnPoint
             vSQL = vSQL & " , Remark = " & QuotStr(vStoreID, False)
             vSQL = vSQL & " WHERE RNo = " & vRNo
             goFC.Execute(vSQL, vRec)
@@ -304,21 +301,21 @@ ExitRtn:
             ' Sixteen tab-separated columns: row number from 1, ItemName, PriceCap, Qty, Amt,
             ' Price, PriceType, ItemType, TypeNo, RefKPType, line remark, an empty column, menu
             ' remark, AvailQty, ItemCode, CtrlFlag.
-            vBuf = vIndex & Chr(9)
-            vBuf = vBuf & mRS.Item("ItemName") & Chr(9)
-            vBuf = vBuf & mRS.Item("PriceCap") & Chr(9)
-            vBuf = vBuf & ValFS(mRS.Item("Qty")) & Chr(9)
-            vBuf = vBuf & mRS.Item("Amt") & Chr(9)
-            vBuf = vBuf & mRS.Item("Price") & Chr(9)
-            vBuf = vBuf & mRS.Item("PriceType") & Chr(9)
-            vBuf = vBuf & mRS.Item("ItemType") & Chr(9)
-            vBuf = vBuf & mRS.Item("TypeNo") & Chr(9)
-            vBuf = vBuf & mRS.Item("RefKPType") & Chr(9)
-            vBuf = vBuf & mRS.Item("Remark") & Chr(9)
-            vBuf = vBuf & "" & Chr(9)
-            vBuf = vBuf & vRemark & Chr(9)
-            vBuf = vBuf & vAvailQty & Chr(9)
-            vBuf = vBuf & mRS.Item("ItemCode") & Chr(9)
+            vBuf = vIndex & vbTab
+            vBuf = vBuf & mRS.Item("ItemName") & vbTab
+            vBuf = vBuf & mRS.Item("PriceCap") & vbTab
+            vBuf = vBuf & ValFS(mRS.Item("Qty")) & vbTab
+            vBuf = vBuf & mRS.Item("Amt") & vbTab
+            vBuf = vBuf & mRS.Item("Price") & vbTab
+            vBuf = vBuf & mRS.Item("PriceType") & vbTab
+            vBuf = vBuf & mRS.Item("ItemType") & vbTab
+            vBuf = vBuf & mRS.Item("TypeNo") & vbTab
+            vBuf = vBuf & mRS.Item("RefKPType") & vbTab
+            vBuf = vBuf & mRS.Item("Remark") & vbTab
+            vBuf = vBuf & "" & vbTab
+            vBuf = vBuf & vRemark & vbTab
+            vBuf = vBuf & vAvailQty & vbTab
+            vBuf = vBuf & mRS.Item("ItemCode") & vbTab
             vBuf = vBuf & vCtrlFlag
             Call WriteText(vBuf, vTmpFile, Nothing)
             mRS.MoveNext()
