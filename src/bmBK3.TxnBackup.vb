@@ -9,15 +9,15 @@ Partial Module bmBK3
         ' sections leaves a partial file.
         DailyTXNbackup = False
         Dim tRS As FitsRS
-        Dim toStr As String
+        Dim vActionID As String
         ' Append is False, so an existing backup file with this name is overwritten. The file uses
         ' the system default ANSI encoding, so a reader must decode it the same way.
         Dim pSW As New System.IO.StreamWriter(pvTxnFile, False, System.Text.Encoding.Default)
-        Dim bsql
+        Dim vTblName
 
         '開始逐一加入各DB相關
         '***
-        bsql = "TABLECSV_M_CHECK"
+        vTblName = "TABLECSV_M_CHECK"
         vSQL = "SELECT "
         ' StoreID and OPDate are constant values taken from the arguments, not from the table, so
         ' every row carries the store and the date asked for.
@@ -35,11 +35,11 @@ Partial Module bmBK3
         ' A table with no rows for the day gets no section at all, not even a header, so a missing
         ' section means zero rows.
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_OCHECK"
+        vTblName = "TABLECSV_OCHECK"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & QuotStr(pvOPDate, False) & " as OPDate, "
@@ -56,11 +56,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY CheckNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_ORDERH"
+        vTblName = "TABLECSV_ORDERH"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & QuotStr(pvOPDate, False) & " as OPDate, "
@@ -76,11 +76,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_ORDERI"
+        vTblName = "TABLECSV_ORDERI"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & QuotStr(pvOPDate, False) & " as OPDate, "
@@ -97,11 +97,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_INVOICE"
+        vTblName = "TABLECSV_INVOICE"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & QuotStr(pvOPDate, False) & " as OPDate, "
@@ -114,11 +114,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_MATRPT" '單頭
+        vTblName = "TABLECSV_MATRPT" '單頭
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         ' These stock and production tables filter on their own date column and add only StoreID.
@@ -132,11 +132,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_MATORDER"
+        vTblName = "TABLECSV_MATORDER"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & " OrderDate, OrderNo, MatName, "
@@ -147,10 +147,10 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
-        bsql = "TABLECSV_M_SLIP"
+        vTblName = "TABLECSV_M_SLIP"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & " SlipDate, SlipType, SlipNo, "
@@ -161,11 +161,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo "
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_PRODRPT"
+        vTblName = "TABLECSV_PRODRPT"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & " ProdDate, ItemName, BBQty, Qty, "
@@ -177,11 +177,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_MATIO"
+        vTblName = "TABLECSV_MATIO"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & " OPDate, MatIONo, MatNo, "
@@ -192,11 +192,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
-        bsql = "TABLECSV_PRODI"
+        vTblName = "TABLECSV_PRODI"
         vSQL = "SELECT "
         vSQL = vSQL & QuotStr(gStoreID, False) & " as StoreID, "
         vSQL = vSQL & " OPDate, ProdID, ProdTime, "
@@ -209,11 +209,11 @@ Partial Module bmBK3
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '* VCardLog
-        bsql = "TABLECSV_VCardLog"
+        vTblName = "TABLECSV_VCardLog"
         vSQL = "Select RNo , TxnDept , TxnType , CardNo , "
         vSQL = vSQL & "TxnDate , TxnAmt , TxnPoint , RefCheckNo , "
         vSQL = vSQL & "POSID , UserID , Remark , FileDate "
@@ -221,7 +221,7 @@ Partial Module bmBK3
         vSQL = vSQL & " WHERE TxnDate = " & goFC.QuotDate(pvOPDate)
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
 
@@ -232,7 +232,7 @@ Partial Module bmBK3
         ' skipped and the function still returns True. Sections after this point are written only
         ' while Err.Number is 0, and Err is never cleared, so one failure also suppresses every
         ' later section that tests Err.Number.
-        bsql = "TABLECSV_TK_H_X"
+        vTblName = "TABLECSV_TK_H_X"
         vSQL = "Select CSNO ,TKBatch, TKType, StoreID , "
         vSQL = vSQL & "TKDateS, TKValidDate, FileDate, UpdDate "
         vSQL = vSQL & "From TK_H "
@@ -241,11 +241,11 @@ Partial Module bmBK3
         vSQL = vSQL & "   and Remark = 'X' "
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF And Err.Number = 0 Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '* TK_H
-        bsql = "TABLECSV_TK_H"
+        vTblName = "TABLECSV_TK_H"
         vSQL = "Select CSNO ,TKBatch, TKType, TKDscp, TKNoB, TKNoE, TKDateS, StoreID , "
         vSQL = vSQL & "TKValidDate,TKCount, TKPrice, TKAmt, TKCust, "
         vSQL = vSQL & "TEL1 ,TEL2, Mobile, Zip, ADDR1,ADDR2 , Remark,"
@@ -255,11 +255,11 @@ Partial Module bmBK3
         vSQL = vSQL & "   and StoreID = " & QuotStr(gStoreID, False)
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF And Err.Number = 0 Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '* TK_I
-        bsql = "TABLECSV_TK_I"
+        vTblName = "TABLECSV_TK_I"
         vSQL = "Select TKNo ,CSNO ,TKBatch, TKType,TKDateS, StoreID, "
         vSQL = vSQL & "TKDateU,UStoreID, TKPrice,CheckNo, DelMark,"
         vSQL = vSQL & "TKDateE, EStoreID,TKRemark "
@@ -272,12 +272,12 @@ Partial Module bmBK3
         vSQL = vSQL & "   and UStoreID = " & QuotStr(gStoreID, False) & ")"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF And Err.Number = 0 Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         '***
         If DBTableExists(goFC, "UCardLog2") = True Then
-            bsql = "TABLECSV_UCardLog2"
+            vTblName = "TABLECSV_UCardLog2"
             vSQL = " SELECT StoreID, OPDate, TxnType,"
             vSQL = vSQL & " CardID, DeviceID, TxnSeq, TxnAmt,"
             vSQL = vSQL & " BalanceAmt, TxnDateTime, RefNo, LogData,"
@@ -287,13 +287,13 @@ Partial Module bmBK3
             vSQL = vSQL & " ORDER BY RNo"
             tRS = goFC.Execute(vSQL, 0)
             If Not tRS.EOF And Err.Number = 0 Then
-                Call SaveDDTable(bsql, tRS, pSW)
+                Call SaveDDTable(vTblName, tRS, pSW)
             End If
         End If
 
         '***
         If DBTableExists(goFC, "UCardLog") = True Then
-            bsql = "TABLECSV_UCardLog"
+            vTblName = "TABLECSV_UCardLog"
             vSQL = " SELECT StoreID, OPDate, TxnType,"
             vSQL = vSQL & " CardID, DeviceID, TxnSeq, TxnAmt,"
             vSQL = vSQL & " BalanceAmt, TxnDateTime, RefNo, LogData,"
@@ -303,12 +303,12 @@ Partial Module bmBK3
             vSQL = vSQL & " ORDER BY RNo"
             tRS = goFC.Execute(vSQL, 0)
             If Not tRS.EOF And Err.Number = 0 Then
-                Call SaveDDTable(bsql, tRS, pSW)
+                Call SaveDDTable(vTblName, tRS, pSW)
             End If
         End If
 
         If DBTableExists(goFC, "VIPPointI") = True Then
-            bsql = "TABLECSV_VIPPointI"
+            vTblName = "TABLECSV_VIPPointI"
             vSQL = "SELECT "
             vSQL = vSQL & " vipno, vipname, itemtype, "
             vSQL = vSQL & "   transdate, point, "
@@ -321,13 +321,13 @@ Partial Module bmBK3
             vSQL = vSQL & " ORDER BY RNo"
             tRS = goFC.Execute(vSQL, 0)
             If Not tRS.EOF Then
-                Call SaveDDTable(bsql, tRS, pSW)
+                Call SaveDDTable(vTblName, tRS, pSW)
             End If
         End If
 
         '*****************************
         If DBTableExists(goFC, "OSHIFT") = True Then
-            bsql = "TABLECSV_OSHIFT"
+            vTblName = "TABLECSV_OSHIFT"
             vSQL = "SELECT "
             vSQL = vSQL & " StoreID, OPDate, ShiftID, ShiftName, "
             vSQL = vSQL & "   UserID, TimeB, TimeE, InvNoB,"
@@ -351,23 +351,23 @@ Partial Module bmBK3
             vSQL = vSQL & " ORDER BY RNo"
             tRS = goFC.Execute(vSQL, 0)
             If Not tRS.EOF Then
-                Call SaveDDTable(bsql, tRS, pSW)
+                Call SaveDDTable(vTblName, tRS, pSW)
             End If
         End If
 
         '* xxAPLog
-        toStr = FormatFS(pvOPDate, "yyyyMMDD")
-        bsql = "TABLECSV_xxAPLog"
+        vActionID = FormatFS(pvOPDate, "yyyyMMDD")
+        vTblName = "TABLECSV_xxAPLog"
         vSQL = "SELECT "
         vSQL = vSQL & "  UserID, LoginWS, ProgID, "
         vSQL = vSQL & "  ActionID, LogMsg, Remark, "
         vSQL = vSQL & "   FileDate "
         vSQL = vSQL & " FROM xxAPLog "
-        vSQL = vSQL & " WHERE ActionID = " & QuotStr(toStr, False)
+        vSQL = vSQL & " WHERE ActionID = " & QuotStr(vActionID, False)
         vSQL = vSQL & " ORDER BY RNo"
         tRS = goFC.Execute(vSQL, 0)
         If Not tRS.EOF Then
-            Call SaveDDTable(bsql, tRS, pSW)
+            Call SaveDDTable(vTblName, tRS, pSW)
         End If
 
         DailyTXNbackup = True
