@@ -9,7 +9,7 @@ Partial Module bmBK3
     Public Function DailyIDMenuBackup(ByVal pvBakDir As String) As Object
         On Error GoTo ErrorHandler
 
-        Dim lsChkID As Object
+        Dim lsTblName As Object
         Dim loCnt As ADODB.Connection
         Dim loCntF As FitsConnection
         Dim loRS As FitsRS
@@ -29,12 +29,12 @@ Partial Module bmBK3
         On Error Resume Next
 
         '建立備份目錄
-        If bmBase.DirExists(CStr(lvBakDir)) = False Then
+        If bmBase.DirExists(lvBakDir) = False Then
             MkDir(lvBakDir)
         End If
 
         '備份目錄不存在
-        If bmBase.DirExists(CStr(lvBakDir)) = False Then
+        If bmBase.DirExists(lvBakDir) = False Then
             Exit Function
         End If
 
@@ -49,9 +49,9 @@ Partial Module bmBK3
         loCntF = New FitsConnection(loCnt, bmBase.gIDMENUCNTSTR)
 
         'ID_APSYS
-        lsChkID = "ID_APSYS"
+        lsTblName = "ID_APSYS"
         ' The file is named after the table, e.g. pvBakDir "D:\Bak" gives "D:\Bak\ID_APSYS.TXT".
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT  APID, APName, ServerPath,"
         bmADODB.vSQL = bmADODB.vSQL & " ClientPath, ClientEXEPath,ADOCntStr, DBPWD, "
@@ -62,12 +62,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "ID_MENU"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "ID_MENU"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT APID, MenuNo, Caption, Remark "
         bmADODB.vSQL = bmADODB.vSQL & " From ID_MENU"
@@ -76,12 +76,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "ID_MENUITEM"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "ID_MENUITEM"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT APID, MenuNo, ItemNo, ProgID, Remark "
         bmADODB.vSQL = bmADODB.vSQL & " From ID_MENUITEM"
@@ -90,12 +90,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "ID_PROG"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "ID_PROG"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT APID, ProgID, ProgName, ProgType , Remark"
         bmADODB.vSQL = bmADODB.vSQL & " From ID_PROG"
@@ -104,12 +104,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "xxCODETYPE"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "xxCODETYPE"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT CodeType, CodeDscp, SysFlag, CodeLen"
         bmADODB.vSQL = bmADODB.vSQL & " FROM xxCODETYPE ORDER BY CodeType"
@@ -117,12 +117,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "xxCODE"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "xxCODE"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT CodeType, Code, Dscp, Remark"
         bmADODB.vSQL = bmADODB.vSQL & " FROM xxCODE  ORDER BY CodeType, Code"
@@ -131,12 +131,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "xxPARAM"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "xxPARAM"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT ParamID, ParamName, ParamValue, Remark"
         bmADODB.vSQL = bmADODB.vSQL & " FROM xxPARAM  ORDER BY ParamID"
@@ -144,12 +144,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "ID_GRP"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "ID_GRP"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT GrpID, GrpName, Remark"
         bmADODB.vSQL = bmADODB.vSQL & " From ID_GRP"
@@ -158,12 +158,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "ID_USER"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "ID_USER"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT GrpID, UserID, UserName, "
         bmADODB.vSQL = bmADODB.vSQL & "   UserPwd, LoginWS, PwdUpdDate, FreezeDate,"
@@ -174,12 +174,12 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
-        lsChkID = "ID_RIGHT"
-        lBakTXTPath = lvBakDir & "\" & lsChkID & ".TXT"
+        lsTblName = "ID_RIGHT"
+        lBakTXTPath = lvBakDir & "\" & lsTblName & ".TXT"
 
         bmADODB.vSQL = "SELECT GrpID, APID, ProgID, "
         bmADODB.vSQL = bmADODB.vSQL & " RFlag, AFlag, DFlag, UFlag,"
@@ -190,7 +190,7 @@ Partial Module bmBK3
         '不可輸出亂碼
         If loRS.EOF = False Then
             If loRS.WriteToCSV(lBakTXTPath, "", False) = False Then
-                pErrMsg = pErrMsg & vbCrLf & lsChkID & bmBase._T("轉出錯誤", "")
+                pErrMsg = pErrMsg & vbCrLf & lsTblName & bmBase._T("轉出錯誤", "")
             End If
         End If
 
@@ -304,7 +304,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim lsSectionName As String
         Dim lsRegEXEName As String
-        Dim pChk As String
+        Dim lsValue As String
         Dim lsProgID As String
 
         '設定Registry的EXEName
@@ -318,15 +318,15 @@ ErrorHandler:
 
         ' First looks under AP7\<exe>\<name without prefix>. If that is not exactly "Y", it falls
         ' back to BK3\<prog ID>\<full control name, prefix included>.
-        pChk = GetSetting("AP7", lsRegEXEName, lsSectionName, "")
+        lsValue = GetSetting("AP7", lsRegEXEName, lsSectionName, "")
 
-        If pChk = "Y" Then
+        If lsValue = "Y" Then
             poCheckBox.Checked = True
             Exit Sub
         Else
             lsProgID = getBKProgID(lsRegEXEName)
-            pChk = GetSetting("BK3", lsProgID, poCheckBox.Name, "")
-            If pChk = "Y" Then
+            lsValue = GetSetting("BK3", lsProgID, poCheckBox.Name, "")
+            If lsValue = "Y" Then
                 poCheckBox.Checked = True
                 Exit Sub
             End If
@@ -623,7 +623,7 @@ ErrorHandler:
         End If
         ' psExePath must not end in a backslash, e.g. "C:\AP\EXE" with "BKPOS01.EXE" gives
         ' "C:\AP\EXE\BKPOS01.EXE".
-        StartDoc(psExePath & "\" & psBKEXE, 1)
+        StartDoc(psExePath & "\" & psBKEXE, vbNormalFocus)
 ExitSub:
         On Error Resume Next
         Exit Sub

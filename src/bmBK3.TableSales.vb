@@ -219,7 +219,7 @@ ErrorHandler:
         vPath = pvPath
 
         vFileName = "PO" & pvOrderNo & "_" & gStoreID & ".txt"
-        vFullPath = bmBase.AddBackslash(CType(vPath, String), "\") & vFileName
+        vFullPath = bmBase.AddBackslash(vPath, "\") & vFileName
         ' Any existing file is deleted so the export starts fresh.
         If bmBase.FileExists(vFullPath) Then Kill(vFullPath)
 
