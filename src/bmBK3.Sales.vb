@@ -263,7 +263,6 @@ ErrorHandler:
         CalcPOSSales = False
         Dim rs As FitsRS
         Dim vMsg As String
-        Dim vOpdate = pvOPDate
         pvCheckAmt = 0
         pvDeductAmt = 0
         pvCashOut = 0
@@ -271,11 +270,10 @@ ErrorHandler:
         pvNIamt = 0
         pvDeductAmt = 0
         pvSalesAmt = 0
-        Dim vPosID = pvPOSID
         ' Every query that appends this condition must alias OCHECK as c.
         Dim vCondition = " Where c.OPDate = " & goFC.QuotDate(pvOPDate)
         vCondition = vCondition & " AND c.BillTIme <> ''  "
-        vCondition = vCondition & " AND c.POSID =  " & QuotStr(vPosID, False)
+        vCondition = vCondition & " AND c.POSID =  " & QuotStr(pvPOSID, False)
 
         '營業金額、自動折扣、折讓、刪單與沖單
         vSQL = ""
