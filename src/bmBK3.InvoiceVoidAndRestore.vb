@@ -243,18 +243,18 @@ ErrorHand:
         RestoreInvE_Reg = False
         Dim lsPath As String, lsSPath As String, lsEPath As String
         Dim oFolder As FolderBrowserDialog
-        Dim lsText As String, laAry() As String, lsTitle As String
+        Dim lsText As String, laAry() As String, lsMsg As String
         Dim lsInvDataFile As String, lsInvLastFile As String, lsInvNoBEFile As String, lsInvNoBENextFile As String
-        Dim lsInvYear As String, lsDataYear As String, lsInvMonth As String, lsInvDate As String
+        Dim lsInvYear As String, lsDataTerm As String, lsInvMonth As String, lsApplyNumber As String
         Dim lsMinInvNo As String, lsMaxInvNo As String, lsNextInvNo As String, lsNoBENext As String
         Dim lsMinInvNoBE As String, lsMaxInvNoBE As String
         Dim lsAPIPassword As String, lsBNO As String, lsInvPort As String
         Dim lsPOSID As String, lsQRCode As String
-        Dim lsApplyNumber As String
-        Dim oRs As StreamReader
-        Dim lbDelete As Boolean
-        lsTitle = "執行本作業前應先將原機資料庫或基本資料還原, 要繼續作業嗎?"
-        If frmSure.ShowMsg(lsTitle, "", True) = False Then Exit Function
+        Dim lsDataYear As String
+        Dim oReader As StreamReader
+        Dim lbInPlace As Boolean
+        lsMsg = "執行本作業前應先將原機資料庫或基本資料還原, 要繼續作業嗎?"
+        If frmSure.ShowMsg(lsMsg, "", True) = False Then Exit Function
         ' The target is D:\InvE, or C:\InvE when drive D does not exist.
         lsPath = "D:\"
         If Not System.IO.Directory.Exists(lsPath) Then lsPath = "C:\"
@@ -272,57 +272,57 @@ ErrorHand:
             ' InvE_yyyyMMddHHmm. A fresh target folder is built with ADD, Void, Unvoid and ERR
             ' subfolders, and the backup files are copied in.
             If lsEPath <> lsSPath Then
-                lbDelete = False
+                lbInPlace = False
                 If DirExists(lsSPath) = False Then
                     If MakeDirPath(lsSPath) = False Then
-                        lsTitle = _T("無法建立資料夾:", "") & lsSPath
-                        frmMsg.ShowMsg(lsTitle, "", False)
+                        lsMsg = _T("無法建立資料夾:", "") & lsSPath
+                        frmMsg.ShowMsg(lsMsg, "", False)
                         Exit Function
                     End If
                 Else
                     My.Computer.FileSystem.RenameDirectory(lsSPath, "InvE_" & Format(Date.Now, "yyyyMMddHHmm"))
                     If MakeDirPath(lsSPath) = False Then
-                        lsTitle = _T("無法建立資料夾:", "") & lsSPath
-                        frmMsg.ShowMsg(lsTitle, "", False)
+                        lsMsg = _T("無法建立資料夾:", "") & lsSPath
+                        frmMsg.ShowMsg(lsMsg, "", False)
                         Exit Function
                     End If
                 End If
                 If MakeDirPath(lsSPath & "\ADD") = False Then
-                    lsTitle = _T("無法建立資料夾:", "") & lsSPath & "\ADD"
-                    frmMsg.ShowMsg(lsTitle, "", False)
+                    lsMsg = _T("無法建立資料夾:", "") & lsSPath & "\ADD"
+                    frmMsg.ShowMsg(lsMsg, "", False)
                     Exit Function
                 End If
                 Dim lsVoidPath As String
                 lsVoidPath = lsSPath & "\Void"
                 If MakeDirPath(lsVoidPath) = False Then
-                    lsTitle = _T("無法建立資料夾:", "") & lsVoidPath
-                    frmMsg.ShowMsg(lsTitle, "", False)
+                    lsMsg = _T("無法建立資料夾:", "") & lsVoidPath
+                    frmMsg.ShowMsg(lsMsg, "", False)
                     Exit Function
                 End If
                 lsVoidPath = lsSPath & "\Unvoid"
                 If MakeDirPath(lsVoidPath) = False Then
-                    lsTitle = _T("無法建立資料夾:", "") & lsVoidPath
-                    frmMsg.ShowMsg(lsTitle, "", False)
+                    lsMsg = _T("無法建立資料夾:", "") & lsVoidPath
+                    frmMsg.ShowMsg(lsMsg, "", False)
                     Exit Function
                 End If
                 lsVoidPath = lsSPath & "\ERR"
                 If MakeDirPath(lsVoidPath) = False Then
-                    lsTitle = _T("無法建立資料夾:", "") & lsVoidPath
-                    frmMsg.ShowMsg(lsTitle, "", False)
+                    lsMsg = _T("無法建立資料夾:", "") & lsVoidPath
+                    frmMsg.ShowMsg(lsMsg, "", False)
                     Exit Function
                 End If
             Else
                 ' The chosen folder is the target folder itself. Files are read in place and
                 ' nothing is renamed or copied.
-                lbDelete = True
+                lbInPlace = True
             End If
             lsInvDataFile = lsEPath & "\InvData.txt"
             If FileExists(lsInvDataFile) = False Then
-                lsTitle = _T("無法還原設定:InvData.txt找不到", "")
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = _T("無法還原設定:InvData.txt找不到", "")
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             Else
-                If lbDelete = False Then
+                If lbInPlace = False Then
                     ' The target folder was freshly created above, so this copy does not meet an
                     ' existing file of the same name.
                     File.Copy(lsInvDataFile, lsSPath & "\InvData.txt")
@@ -333,22 +333,22 @@ ErrorHand:
             lsInvDataFile = lsSPath & "\InvData.txt"
             lsInvLastFile = lsEPath & "\InvLast.txt"
             If FileExists(lsInvLastFile) = False Then
-                lsTitle = _T("無法還原設定:InvLast.txt找不到", "")
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = _T("無法還原設定:InvLast.txt找不到", "")
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             Else
-                If lbDelete = False Then
+                If lbInPlace = False Then
                     File.Copy(lsInvLastFile, lsSPath & "\InvLast.txt")
                 End If
             End If
             lsInvLastFile = lsSPath & "\InvLast.txt"
             lsInvNoBEFile = lsEPath & "\InvNoBE.txt"
             If FileExists(lsInvNoBEFile) = False Then
-                lsTitle = _T("無法還原設定:InvNoBE.txt找不到", "")
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = _T("無法還原設定:InvNoBE.txt找不到", "")
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             Else
-                If lbDelete = False Then
+                If lbInPlace = False Then
                     File.Copy(lsInvNoBEFile, lsSPath & "\InvNoBE.txt")
                 End If
             End If
@@ -359,27 +359,27 @@ ErrorHand:
             ' becomes empty.
             If FileExists(lsInvNoBENextFile) = False Then
             Else
-                If lbDelete = False Then
+                If lbInPlace = False Then
                     File.Copy(lsInvNoBENextFile, lsSPath & "\InvNoBENext.txt")
                 End If
                 lsInvNoBENextFile = lsSPath & "\InvNoBENext.txt"
             End If
-            oRs = New StreamReader(lsInvDataFile, System.Text.Encoding.Default) '檔案資料格式 106/03/08 新增 補上 QRCode 以便判斷
-            If oRs.EndOfStream Then
-                lsTitle = _T("無法還原設定:InvData.txt檔案無資料", "")
-                frmMsg.ShowMsg(lsTitle, "", False)
-                oRs.Close()
+            oReader = New StreamReader(lsInvDataFile, System.Text.Encoding.Default) '檔案資料格式 106/03/08 新增 補上 QRCode 以便判斷
+            If oReader.EndOfStream Then
+                lsMsg = _T("無法還原設定:InvData.txt檔案無資料", "")
+                frmMsg.ShowMsg(lsMsg, "", False)
+                oReader.Close()
                 Exit Function
             End If
-            lsText = oRs.ReadLine()
-            oRs.Close()
+            lsText = oReader.ReadLine()
+            oReader.Close()
             laAry = Split(lsText, ",")
             ' Only the first line is read. Its fields are BNo, POSID, QRCode, InvYear, MinInvNo,
             ' MaxInvNo, InvMonth and an optional APIPassword. Fewer than seven fields is a format
             ' error.
             If laAry.Length < 7 Then
-                lsTitle = _T("檔案格式錯誤:InvData.txt", "")
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = _T("檔案格式錯誤:InvData.txt", "")
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             End If
             lsBNO = laAry(0)
@@ -394,42 +394,42 @@ ErrorHand:
             Else
                 lsAPIPassword = ""
             End If
-            oRs = New StreamReader(lsInvLastFile, System.Text.Encoding.Default)
-            If oRs.EndOfStream Then
-                lsTitle = _T("無法還原設定,檔案無資料:" & lsInvLastFile, "")
-                frmMsg.ShowMsg(lsTitle, "", False)
-                oRs.Close()
+            oReader = New StreamReader(lsInvLastFile, System.Text.Encoding.Default)
+            If oReader.EndOfStream Then
+                lsMsg = _T("無法還原設定,檔案無資料:" & lsInvLastFile, "")
+                frmMsg.ShowMsg(lsMsg, "", False)
+                oReader.Close()
                 Exit Function
             End If
-            lsText = oRs.ReadLine()
-            oRs.Close()
+            lsText = oReader.ReadLine()
+            oReader.Close()
             laAry = Split(lsText, ",")
             If laAry.Length < 1 Then
-                lsTitle = _T("檔案格式錯誤:" & lsInvLastFile, "")
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = _T("檔案格式錯誤:" & lsInvLastFile, "")
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             End If
             lsNextInvNo = laAry(0)
-            oRs = New StreamReader(lsInvNoBEFile, System.Text.Encoding.Default)   'InvNoBE.txt
-            If oRs.EndOfStream Then
-                lsTitle = _T("無法還原設定,檔案無資料:" & lsInvNoBEFile, "")
-                frmMsg.ShowMsg(lsTitle, "", False)
-                oRs.Close()
+            oReader = New StreamReader(lsInvNoBEFile, System.Text.Encoding.Default)   'InvNoBE.txt
+            If oReader.EndOfStream Then
+                lsMsg = _T("無法還原設定,檔案無資料:" & lsInvNoBEFile, "")
+                frmMsg.ShowMsg(lsMsg, "", False)
+                oReader.Close()
                 Exit Function
             End If
-            lsText = oRs.ReadLine()
-            oRs.Close()
+            lsText = oReader.ReadLine()
+            oReader.Close()
             laAry = Split(lsText, ",")
             ' The fields are MinInvNoBE, MaxInvNoBE, the value saved as ApplyNumber, InvYear and
             ' InvMonth.
             If laAry.Length < 5 Then
-                lsTitle = _T("檔案格式錯誤:" & lsInvNoBEFile, "")
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = _T("檔案格式錯誤:" & lsInvNoBEFile, "")
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             End If
             lsMinInvNoBE = laAry(0)
             lsMaxInvNoBE = laAry(1)
-            lsInvDate = laAry(2)
+            lsApplyNumber = laAry(2)
             ' InvYear and InvMonth from InvNoBE.txt replace the values read from InvData.txt. The
             ' MinInvNo and MaxInvNo from InvData.txt are never saved.
             lsInvYear = laAry(3)
@@ -437,49 +437,49 @@ ErrorHand:
             ' The first two characters of an invoice number are its serial prefix. A batch
             ' starting with "AB" and a next number starting with "AC" is rejected.
             If LeftFS(lsMinInvNoBE, 2) <> LeftFS(lsNextInvNo, 2) Then
-                lsTitle = "本批號碼字軌與下一張號碼字軌不符, 無法作業"
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = "本批號碼字軌與下一張號碼字軌不符, 無法作業"
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             End If
             ' An empty business day falls back to today in gCalendar format. getInvYearTerm
-            ' derives the period into lsDataYear, and the restored InvMonth must equal it.
+            ' derives the period into lsDataTerm, and the restored InvMonth must equal it.
             If gOPDate = "" Then gOPDate = Format(Date.Today, gCalendar)
-            If getInvYearTerm(gOPDate, lsApplyNumber, lsDataYear) = False Then
+            If getInvYearTerm(gOPDate, lsDataYear, lsDataTerm) = False Then
                 Exit Function
             End If
-            If lsInvMonth <> lsDataYear Then
-                lsTitle = _T("復原資料期別為:", "") & lsInvMonth
-                lsTitle = lsTitle & vbCrLf & _T("系統營業日為:", "") & gOPDate
-                lsTitle = lsTitle & vbCrLf & _T("對應不符,請檢查營業日設定", "")
-                frmSure.ShowMsg(lsTitle, "", True)
+            If lsInvMonth <> lsDataTerm Then
+                lsMsg = _T("復原資料期別為:", "") & lsInvMonth
+                lsMsg = lsMsg & vbCrLf & _T("系統營業日為:", "") & gOPDate
+                lsMsg = lsMsg & vbCrLf & _T("對應不符,請檢查營業日設定", "")
+                frmSure.ShowMsg(lsMsg, "", True)
                 Exit Function
             End If
             If FileExists(lsInvNoBENextFile) Then
-                oRs = New StreamReader(lsInvNoBENextFile, System.Text.Encoding.Default)   'InvNoBENext.txt
-                If oRs.EndOfStream Then
-                    lsTitle = _T("無法還原設定,檔案無資料:" & lsInvNoBENextFile, "")
-                    frmMsg.ShowMsg(lsTitle, "", False)
-                    oRs.Close()
+                oReader = New StreamReader(lsInvNoBENextFile, System.Text.Encoding.Default)   'InvNoBENext.txt
+                If oReader.EndOfStream Then
+                    lsMsg = _T("無法還原設定,檔案無資料:" & lsInvNoBENextFile, "")
+                    frmMsg.ShowMsg(lsMsg, "", False)
+                    oReader.Close()
                     Exit Function
                 End If
-                lsNoBENext = oRs.ReadLine()
-                oRs.Close()
+                lsNoBENext = oReader.ReadLine()
+                oReader.Close()
             Else
                 lsNoBENext = ""
             End If
             ' A prefetched next batch, when there is one, must carry the same serial prefix as the
             ' number in use.
             If lsNoBENext <> "" And LeftFS(lsNoBENext, 2) <> LeftFS(lsNextInvNo, 2) Then
-                lsTitle = "預抓的下一批號碼檔案字軌與使用中號碼不符, 無法作業"
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = "預抓的下一批號碼檔案字軌與使用中號碼不符, 無法作業"
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             End If
             ' The backup's tax ID must equal the one in the parameter file.
             If lsBNO <> psBNoDB Then
-                lsTitle = "要還原的資料統編為:" & lsBNO
-                lsTitle = lsTitle & vbCrLf & "與參數檔設定不符合:" & psBNoDB
-                lsTitle = lsTitle & vbCrLf & "請檢查設定"
-                frmMsg.ShowMsg(lsTitle, "", False)
+                lsMsg = "要還原的資料統編為:" & lsBNO
+                lsMsg = lsMsg & vbCrLf & "與參數檔設定不符合:" & psBNoDB
+                lsMsg = lsMsg & vbCrLf & "請檢查設定"
+                frmMsg.ShowMsg(lsMsg, "", False)
                 Exit Function
             End If
             lsInvPort = psComPort
@@ -497,7 +497,7 @@ ErrorHand:
             Call SaveSetting("BK3", "IP", "BNO", lsBNO)
             Call SaveSetting("BK3", "IP", "APIPassword", lsAPIPassword)
             ' ApplyNumber takes the third field of InvNoBE.txt.
-            Call SaveSetting("BK3", "IP", "ApplyNumber", lsInvDate)
+            Call SaveSetting("BK3", "IP", "ApplyNumber", lsApplyNumber)
             Call SaveSetting("BK3", "IP", "InvNoBE_Next", lsNoBENext)
             Call SaveSetting("BK3", "IP", "InvPrintType", "T70E2")
             Call SaveSetting("BK3", "IP", "InvPrintPort", lsInvPort)
@@ -508,8 +508,8 @@ ErrorHand:
         End If
 ExitHand:
         On Error Resume Next
-        ' oRs can still be Nothing here. The Resume Next above keeps Close from raising.
-        oRs.Close()
+        ' oReader can still be Nothing here. The Resume Next above keeps Close from raising.
+        oReader.Close()
         Exit Function
 ErrorHand:
         ErrorProc("RestoreInvE_Reg")
