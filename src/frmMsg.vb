@@ -178,7 +178,7 @@ ErrorPoint:
             End If
         End If
     End Function
-    Private Sub fmMsg_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMsg_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         On Error Resume Next
         Me.TopMost = True

@@ -92,7 +92,7 @@ Public Class frmSure
             End If
         End If
     End Function
-    Private Sub fmMsg_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmSure_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
     End Sub
 
