@@ -744,7 +744,7 @@ ErrorHandler:
 
         Dim lsSearchName As String
         Dim lsLastItemName As String
-        Dim lbRealPrice As String
+        Dim lsRealPrice As String
         Dim lsTemp As String
         Dim lsCmp As String
         Dim ldSumAmt2 As Decimal
@@ -788,10 +788,10 @@ ErrorHandler:
 
             If lsPriceType = "N" Then
                 lsSearchName = lsItemName & "(" & ldOrderPrice & ")"
-                lbRealPrice = "Y"
+                lsRealPrice = "Y"
             Else
                 lsSearchName = lsItemName
-                lbRealPrice = ""
+                lsRealPrice = ""
             End If
 
             '進貨/領用
@@ -806,13 +806,13 @@ ErrorHandler:
                     lsTemp = lsItemName & "=>" & ldSumAmt
                 End If
             Else
-                If lsItemName <> pFG(pFG.Rows - 1, 0) Or lbRealPrice = "Y" Then
-                    CalcItem(psProdDate, lsItemName, lbRealPrice, ldOrderPrice, ldOrderQty,
+                If lsItemName <> pFG(pFG.Rows - 1, 0) Or lsRealPrice = "Y" Then
+                    CalcItem(psProdDate, lsItemName, lsRealPrice, ldOrderPrice, ldOrderQty,
                              ldProdSales, ldSumAmt, ldCmpPrice)
                     ldProdDiffAmt = ldProdDiffAmt + ldCmpPrice
 
                     lsLine = lsSearchName
-                    lsLine = lsLine & vbTab & lbRealPrice
+                    lsLine = lsLine & vbTab & lsRealPrice
                     lsLine = lsLine & vbTab & ldOrderQty
                     lsLine = lsLine & vbTab & ldProdSales
                     lsLine = lsLine & vbTab & ldSumAmt
