@@ -14,7 +14,7 @@ Partial Module bmBK3
         Dim lsCheckNo As Object, lsOpDate As Object
         Dim lsDelMark As Object
         Dim lsBno As Object
-        Dim vObject As Object
+        Dim vText As Object
         Dim lsInvE_Dir As String
         lsInvE_Dir = GetSetting("BK3", "IP", "InvE_Dir", "")
         If gvInvE = "Y" Then
@@ -62,8 +62,8 @@ Partial Module bmBK3
                 ' A missing OCHECK row does not block the void. Only a check already marked "X"
                 ' does.
                 If oRs.EOF = False Then
-                    vObject = oRs("DelMark") & ""
-                    If vObject = "X" Then
+                    vText = oRs("DelMark") & ""
+                    If vText = "X" Then
                         vMsg = "對應帳單已作廢, 請用[設定做廢記號]處理, 帳單號:" & lsCheckNo
                         frmMsg.ShowMsg(vMsg, "", False)
                         Exit Function
@@ -96,13 +96,13 @@ Partial Module bmBK3
             Err.Number = 0
             ' The record is business day, date yyyy/MM/dd, time HH:mm:ss and BNo, separated by
             ' commas.
-            vObject = gOPDate & ","                      '營業日 = 設定檔中營業日軟體'營業日 = 確認日期,時間
-            vObject = vObject & FormatFS(Now(), "yyyy/MM/dd") & ","
-            vObject = vObject & FormatFS(Now(), "HH:mm:ss") & ","
-            vObject = vObject & lsBno                   '統一編號
+            vText = gOPDate & ","                      '營業日 = 設定檔中營業日軟體'營業日 = 確認日期,時間
+            vText = vText & FormatFS(Now(), "yyyy/MM/dd") & ","
+            vText = vText & FormatFS(Now(), "HH:mm:ss") & ","
+            vText = vText & lsBno                   '統一編號
             If gvInvE = "Y" Then
                 ' The file is Void\<InvNo>.TXT. InvoiceUnVoid looks for this exact name.
-                Call WriteText(vObject, AddBackslash(lsInvE_Dir, "\") & "Void\" & psInvNo & ".TXT", Nothing)
+                Call WriteText(vText, AddBackslash(lsInvE_Dir, "\") & "Void\" & psInvNo & ".TXT", Nothing)
                 If Err.Number <> 0 Then
                     vMsg = "寫入電子發票上傳檔案有問題" & psInvNo
                     WriteAPLog(App.EXEName, "發票作廢", vMsg, Nothing)
