@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.math
+Imports System.Math
 Imports ADODB
 Imports C1.Win.C1FlexGrid
 Imports C1.Win.C1Command
